@@ -1,5 +1,95 @@
 Partial Module Module1
 
+    Private fItem As Scripting.TextStream
+    Private strFileName
+    ' The DGN tables gather the rows of every DGN file of a run.
+    Private strCommonReport As String
+    Private objStructure1A, objStructure1B, objStructure1C, objStructure1E As New StringBuilder
+    Private objStructure1Fa, objStructure1Fb, objStructure1Fc, objStructure1Fd, objStructure1Fe, objStructure1Ff As New StringBuilder
+    Private objStructure1G1, objStructure1G2, objStructure2, objStructure3a, objStructure3b, objStructure3c As New StringBuilder
+    Private arrSPLLSpellDescriptors(24, 27)
+    Private arrPLRDChampionDescriptors(19, 40)
+    Private arrTABLData(215)
+    ' One string array for each TEXT block position, 3 to 7.
+    Private arrStrings(4)
+    Private arrCurrentStringArray
+
+    Sub Main()
+        Dim i, varFile, strName, strSourceFolder, strOutputFolder
+        Dim arrFiles(), arrTables()
+
+        If WScript.Arguments.Count < 2 Then
+            Console.WriteLine("Usage: " & WScript.ScriptName & " <source folder> <output folder>")
+            Exit Sub
+        End If
+        ' Mono maps no "" in a relative folder, so both are made absolute. The decoders join
+        ' names to the output folder with no separator.
+        strSourceFolder = System.IO.Path.GetFullPath(WScript.Arguments(0))
+        strOutputFolder = System.IO.Path.GetFullPath(WScript.Arguments(1)) & "\"
+
+        objFileSystemObject = New Scripting.FileSystemObject
+        Endian = 1
+        strScriptPath = System.IO.Path.GetDirectoryName(WScript.ScriptFullName)
+        objCharactersDictionaryHTML = New Scripting.Dictionary
+        objCharactersDictionary = New Scripting.Dictionary
+        objCharactersFoundInTexts = New Scripting.Dictionary
+        ReDim arrFont256S2DUTF8Chars(241)
+        ' A TEXT block counts its strings in a word.
+        For i = 0 To 4
+            arrStrings(i) = New String(65535) {}
+        Next
+        BuildCharactersDictionary()
+
+        arrFiles = System.IO.Directory.GetFiles(strSourceFolder)
+        Array.Sort(arrFiles)
+        For Each varFile In arrFiles
+            strFileName = System.IO.Path.GetFileName(varFile)
+            strName = UCase(strFileName)
+            If strName Like "*.DGN" Then
+                DecodeDGN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName Like "*.MNS" Then
+                DecodeMNS(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName Like "SMAP??.BIN" Then
+                DecodeSMAPxxBIN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName Like "SNDLEV??.MAP" Then
+                DecodeSNDLEVxxMAP(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "RLOWFIX.BIN" Then
+                DecodeRES(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "FACE.BIN" Then
+                DecodeFACEBIN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "DM.BIN" Then
+                DecodeDMBIN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "MENU.BPK" Then
+                DecodeMENUBPK(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "STABG.BIN" Then
+                DecodeSTABGBIN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "NBG3.BIN" Then
+                DecodeNBG3BIN(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "ITEM.IBS" Then
+                DecodeITEMIBS(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf strName = "FONT256.S2D" Then
+                DecodeFONT256S2D(strSourceFolder, strFileName, strOutputFolder)
+            ElseIf FileLen(varFile) >= 2 Then
+                ' Any other file is decoded as raw images when it starts with PP or pp.
+                objDataFile = objFileSystemObject.OpenTextFile(varFile, 1)
+                strName = objDataFile.Read(2)
+                objDataFile.Close()
+                If strName = "PP" Or strName = "pp" Then DecodeRawPPpp(strSourceFolder, strFileName, strOutputFolder)
+            End If
+        Next
+
+        ' The merged DGN tables, written once every DGN file of the run is decoded.
+        If strCommonReport <> "" Then
+            arrTables = New Object() {objStructure1A, objStructure1B, objStructure1C, objStructure1E, objStructure1Fa, objStructure1Fb, objStructure1Fc, objStructure1Fd, objStructure1Fe, objStructure1Ff, objStructure1G1, objStructure1G2, objStructure2, objStructure3a, objStructure3b, objStructure3c, strCommonReport}
+            arrFiles = Split("Structure1A Structure1B Structure1C Structure1E Structure1Fa Structure1Fb Structure1Fc Structure1Fd Structure1Fe Structure1Ff Structure1G1 Structure1G2 Structure2 Structure3a Structure3b Structure3c CommonReport")
+            For i = 0 To UBound(arrTables)
+                fItem = objFileSystemObject.OpenTextFile(strOutputFolder & arrFiles(i) & ".txt", 2, True)
+                fItem.Write(arrTables(i).ToString)
+                fItem.Close()
+            Next
+        End If
+    End Sub
+
     ''' <summary>
     ''' Decodes one level file in a single forward pass: header, Structure1, the Structure2 texture
     ''' descriptors and data, then the Structure3 models. Nothing seeks, so each read depends on the

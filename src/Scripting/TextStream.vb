@@ -1,5 +1,11 @@
 Namespace Scripting
 
+Enum IOMode
+    ForReading = 1
+    ForWriting = 2
+    ForAppending = 8
+End Enum
+
 Friend Class FileSystemObject
 
     Const ForReading As Integer = 1
@@ -13,6 +19,7 @@ Friend Class FileSystemObject
     Function OpenTextFile(ByVal filename, Optional ByVal mode = 1, Optional ByVal newfile = False) As TextStream
         Select Case mode
             Case ForReading
+                If newfile AndAlso Not FileExists(filename) Then System.IO.File.Create(filename).Close()
                 Return New TextStream(System.IO.File.OpenRead(filename))
             Case ForWriting
                 If newfile Then
