@@ -197,6 +197,7 @@ Partial Module Module1
         Next
 
         objBitmap.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\" & pstrFileName & ".bmp", objPalette)
+        objDataFile.Close()
 
     End Sub
 

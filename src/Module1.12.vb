@@ -293,12 +293,12 @@ Partial Module Module1
 
             ' Each Read advances the file, and VB evaluates operands left to right, so the bytes
             ' combine in file order. For example, bytes 00 01 00 02 give 65538.
-            ReadDWordOfData = (AscW(objDataFile.Read(1)) * &H100 + AscW(objDataFile.Read(1))) * &H10000 + _
+            ReadDWordOfData = (AscW(objDataFile.Read(1)) * &H100 + AscW(objDataFile.Read(1))) * &H10000L + _
              AscW(objDataFile.Read(1)) * &H100 + AscW(objDataFile.Read(1))
 
         Else
 
-            ReadDWordOfData = AscW(objDataFile.Read(1)) + &H100 * AscW(objDataFile.Read(1)) + &H10000 * (AscW(objDataFile.Read(1)) + &H100 * AscW(objDataFile.Read(1)))
+            ReadDWordOfData = AscW(objDataFile.Read(1)) + &H100 * AscW(objDataFile.Read(1)) + &H10000L * (AscW(objDataFile.Read(1)) + &H100 * AscW(objDataFile.Read(1)))
 
         End If
 

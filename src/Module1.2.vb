@@ -88,6 +88,8 @@ Partial Module Module1
 
 			objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\TEXTImage " & J & ".bmp", Nothing)
 		Next J
+		objDataFile.Close()
+		objDumpFile.Close()
 	End Sub
 
 End Module

@@ -124,6 +124,8 @@ Partial Module Module1
             DecodePP(objDataFile.Read(2), pstrOutputFolder & pstrFileName & " - Decoded\Item " & i & ".bmp")
             i = i + 1
         Loop
+        objDataFile.Close()
+        objDumpFile.Close()
     End Sub
 
     Sub DecodePP(ByVal pstrType As Object, ByVal pstrOutputFileName As Object)

@@ -109,6 +109,8 @@ Partial Module Module1
 			'Write the file
 			objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\ChampionFace" & lngItemNumber & ".bmp", lngPalette)
 		Next 
+		objDataFile.Close()
+		objDumpFile.Close()
 		
 	End Sub
 	
@@ -175,6 +177,8 @@ Partial Module Module1
 		
 		'Write the file
 		objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\PRS3Image.bmp", lngPalette)
+		objDataFile.Close()
+		objDumpFile.Close()
 		
 	End Sub
 

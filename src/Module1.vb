@@ -872,6 +872,8 @@ Partial Module Module1
         Next
 
         objDumpFile.WriteLine("")
+        objDataFile.Close()
+        objDumpFile.Close()
 
     End Sub
 

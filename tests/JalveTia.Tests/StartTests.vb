@@ -24,4 +24,14 @@ Public Class StartTests
         Assert.False(run.Exists("CommonReport.txt") OrElse run.Exists("Structure1A.txt"))
     End Sub
 
+    <Fact>
+    Public Sub AFileThatFailsLeavesTheEarlierDumpsComplete()
+        Dim valid = MnsTests.Mns()
+        Dim run As New Run(New Dictionary(Of String, Byte()) From {{"A.MNS", valid}, {"B.MNS", valid.Take(60).ToArray()}})
+
+        Assert.NotEqual(0, run.ExitCode)
+        Dim dump = run.Lines("A.MNS - Decoded/zzzz Dump.txt")
+        Assert.Equal("0" & vbTab & "0" & vbTab & "0" & vbTab & "1" & vbTab & "2" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab, dump(dump.Length - 3))
+    End Sub
+
 End Class
