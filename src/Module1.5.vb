@@ -330,7 +330,7 @@ Partial Module Module1
                         ' 216 two-byte entries. A leading 00 keeps only the second byte as the
                         ' key, otherwise both bytes are joined: 00 41 -> "41", 82 A0 -> "82A0".
                         arrTABLData(j) = Pad(Hex(ReadByteOfData()), 2, "0")
-                        If arrTABLData(j) = "00" Then arrTABLData(j) = Pad(Hex(ReadByteOfData()), 2, "0") : Else : arrTABLData(j) = arrTABLData(j) & Pad(Hex(ReadByteOfData()), 2, "0")
+                        If arrTABLData(j) = "00" Then arrTABLData(j) = Pad(Hex(ReadByteOfData()), 2, "0") Else arrTABLData(j) = arrTABLData(j) & Pad(Hex(ReadByteOfData()), 2, "0")
                     Next
 
                     ' Written here because names need both PLRD bytes and the TABL keys.

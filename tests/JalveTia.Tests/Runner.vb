@@ -43,9 +43,9 @@ Public Class Run
         Return File.ReadAllBytes(Path.Combine(Folder, "out", name))
     End Function
 
-    ''' <summary>The file's lines, one char a byte, as the program writes them.</summary>
+    ''' <summary>The file's lines, read as UTF-8.</summary>
     Public Function Lines(name As String) As String()
-        Return File.ReadAllText(Path.Combine(Folder, "out", name), Text.Encoding.GetEncoding(28591)).Split({vbCrLf}, StringSplitOptions.None)
+        Return File.ReadAllText(Path.Combine(Folder, "out", name)).Split({vbCrLf}, StringSplitOptions.None)
     End Function
 
     Public Function Image(name As String) As Bmp
