@@ -523,6 +523,7 @@ Partial Module Module1
         For j = 0 To 7
             Structure2Array(0, j) = Structure2Line0(j)
         Next
+        If Structure2Array(0, 7) <> 0 Then dict.Add(Structure2Array(0, 2), Structure2Array(0, 7))
 
         'Read in: RowNumbers being 1...intNumberOfTotalStructure2Entries
         For i = 1 To intNumberOfTotalStructure2Entries
@@ -577,7 +578,7 @@ Partial Module Module1
         fImage = New Image
 
         'This part does the writing of the texture directly (or through the palette trick)...
-        For i = 0 To (intNumberOfTotalStructure2Entries - 1) Step 1
+        For i = 0 To intNumberOfTotalStructure2Entries Step 1
             ' Field 1 equal to 8 marks a 4-bit texture drawn through its own 16-colour palette.
             ' Any other value is read as 16 bits per pixel.
             If Structure2Array(i, 1) = 8 Then
