@@ -87,7 +87,7 @@ Partial Module Module1
 			For lngDestX = 0 To 79
 				' Bits 1 to 13 select the tile, and bits 14 and 15 are passed on separately; e.g.
 				' 49164 gives tile 6 with both bits set.
-				lngTileNumber = (aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) / 2) And 8191 ' Get the appropriate tile
+				lngTileNumber = (aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 2) And 8191 ' Get the appropriate tile
 				lngTileIndexBits1 = (aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 16384) And 1 ' Get the first bit of the tile index
 				lngTileIndexBits2 = aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 32768 ' Get the second bit of the tile index
 				MegaImage.PutImage(8 * lngDestX, 8 * lngDestY, arySmapxxPack(lngTileNumber), lngTileIndexBits1, lngTileIndexBits2)
