@@ -5,8 +5,8 @@ Public Class ResTests
     ''' string given, the others an empty one), 8 TABL, 9 a packed image, 10 a last unknown block.
     ''' </summary>
     Private Shared Function Archive(ParamArray text() As Integer) As Byte()
-        ' Two 4x2 glyphs at 2 bits a pixel, each stored as 3 - pixel.
-        Dim font = New Data().Zeros(12).W(2, 4, 2, 0).W(0, &H1F, &H3E0, &H7C00).B(&H1B, &HFF, &HE4, 0)
+        ' Two 5x2 glyphs at 2 bits a pixel, each stored as 3 - pixel; glyph 1's top row is 0 1 2 3 2.
+        Dim font = New Data().Zeros(12).W(2, 5, 2, 0).W(0, &H1F, &H3E0, &H7C00).W(&HFFFF, &HFFFF, &HE440, &HFFFF)
         ' Champion 0 is named by TABL entries 0 1 2 1 0 0, with health 500; the others are empty.
         Dim plrd = New Data().B(0, 1, 2, 1, 0, 0).W(500).Zeros(56 + 19 * 64)
         ' Entries starting with 00 give the second byte as the key.
@@ -23,9 +23,9 @@ Public Class ResTests
             offset += 8 + block.Item2.Bytes.Count
         Next
         Dim result = New Data().S("RES*").D(offset).W(blocks.Length, 0)
-        result.Bytes.AddRange(header.S("END ").D(0, offset).Bytes)
+        result.Add(header.S("END ").D(0, offset))
         For Each block In blocks
-            result.S(block.Item1).D(block.Item2.Bytes.Count).Bytes.AddRange(block.Item2.Bytes)
+            result.S(block.Item1).D(block.Item2.Bytes.Count).Add(block.Item2)
         Next
         Return result.ToArray()
     End Function
@@ -41,7 +41,8 @@ Public Class ResTests
 
         Assert.Equal(0, run.ExitCode)
         Dim glyph = run.Image(folder & "FONT0-001.bmp")
-        Assert.Equal({0, 1, 2, 3}, {glyph.Pixel(0, 0), glyph.Pixel(1, 0), glyph.Pixel(2, 0), glyph.Pixel(3, 0)})
+        ' Five pixels at 4 bits: the fifth shares its byte with the row's padding.
+        Assert.Equal({0, 1, 2, 3, 2, 0}, {glyph.Pixel(0, 0), glyph.Pixel(1, 0), glyph.Pixel(2, 0), glyph.Pixel(3, 0), glyph.Pixel(4, 0), glyph.Pixel(4, 1)})
         Dim text = run.Lines(folder & "TEXT3.htm")
         Assert.Contains("<p><img src=""FONT0-000.bmp"" /><img src=""FONT0-001.bmp"" /><img src=""FONT2-002.bmp"" />{End}", text)
         Assert.Contains("<p>ABé{End}", text)

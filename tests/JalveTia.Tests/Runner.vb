@@ -89,8 +89,63 @@ Public Class Data
         Return B(New Integer(count - 1) {})
     End Function
 
+    Public Function Add(other As Data) As Data
+        Bytes.AddRange(other.Bytes)
+        Return Me
+    End Function
+
     Public Function ToArray() As Byte()
         Return Bytes.ToArray()
+    End Function
+End Class
+
+''' <summary>
+''' PRS3 data: "PRS3" 00 00 00 01, the output and packed sizes, then groups of a flag byte (bit n
+''' set: token n is a literal byte) and eight tokens.
+''' </summary>
+Public Class Prs3
+    Private ReadOnly tokens As New List(Of Integer())
+    Public Size As Integer
+
+    Public Function Literal(ParamArray values() As Integer) As Prs3
+        For Each value In values
+            tokens.Add({value})
+        Next
+        Size += values.Length
+        Return Me
+    End Function
+
+    ''' <summary>Copies 3 to 18 output bytes from position, counted from the output's start.</summary>
+    Public Function Copy(position As Integer, length As Integer) As Prs3
+        Dim code = (position - 18) And 4095
+        tokens.Add({code And 255, (code >> 4 And &HF0) Or (length - 3)})
+        Size += length
+        Return Me
+    End Function
+
+    ''' <summary>Zeros, copied from before the output's start: only in the first 4078 bytes.</summary>
+    Public Function Zeros(count As Integer) As Prs3
+        Do While count > 0
+            Dim length = If(count > 18 AndAlso count < 21, count - 3, Math.Min(count, 18))
+            Copy(-18, length)
+            count -= length
+        Loop
+        Return Me
+    End Function
+
+    Public Function ToData() As Data
+        Dim packed As New Data()
+        For group = 0 To tokens.Count - 1 Step 8
+            Dim flags = 0
+            For n = group To Math.Min(group + 7, tokens.Count - 1)
+                If tokens(n).Length = 1 Then flags = flags Or 1 << (n - group)
+            Next
+            packed.B(flags)
+            For n = group To Math.Min(group + 7, tokens.Count - 1)
+                packed.B(tokens(n))
+            Next
+        Next
+        Return New Data().S("PRS3").D(1, Size, packed.Bytes.Count).Add(packed)
     End Function
 End Class
 
