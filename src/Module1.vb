@@ -16,13 +16,13 @@ Partial Module Module1
 
     Sub Main()
         Dim i, varFile, strName, strSourceFolder, strOutputFolder
-        Dim arrFiles(), arrTables()
+        Dim arrFiles(), arrTables(), arrNames
 
         If WScript.Arguments.Count < 2 Then
             Console.WriteLine("Usage: " & WScript.ScriptName & " <source folder> <output folder>")
             Exit Sub
         End If
-        ' Mono maps no "" in a relative folder, so both are made absolute. The decoders join
+        ' Mono maps no "\" in a relative folder, so both are made absolute. The decoders join
         ' names to the output folder with no separator.
         strSourceFolder = System.IO.Path.GetFullPath(WScript.Arguments(0))
         strOutputFolder = System.IO.Path.GetFullPath(WScript.Arguments(1)) & "\"
@@ -81,9 +81,9 @@ Partial Module Module1
         ' The merged DGN tables, written once every DGN file of the run is decoded.
         If strCommonReport <> "" Then
             arrTables = New Object() {objStructure1A, objStructure1B, objStructure1C, objStructure1E, objStructure1Fa, objStructure1Fb, objStructure1Fc, objStructure1Fd, objStructure1Fe, objStructure1Ff, objStructure1G1, objStructure1G2, objStructure2, objStructure3a, objStructure3b, objStructure3c, strCommonReport}
-            arrFiles = Split("Structure1A Structure1B Structure1C Structure1E Structure1Fa Structure1Fb Structure1Fc Structure1Fd Structure1Fe Structure1Ff Structure1G1 Structure1G2 Structure2 Structure3a Structure3b Structure3c CommonReport")
+            arrNames = Split("Structure1A Structure1B Structure1C Structure1E Structure1Fa Structure1Fb Structure1Fc Structure1Fd Structure1Fe Structure1Ff Structure1G1 Structure1G2 Structure2 Structure3a Structure3b Structure3c CommonReport")
             For i = 0 To UBound(arrTables)
-                fItem = objFileSystemObject.OpenTextFile(strOutputFolder & arrFiles(i) & ".txt", 2, True)
+                fItem = objFileSystemObject.OpenTextFile(strOutputFolder & arrNames(i) & ".txt", 2, True)
                 fItem.Write(arrTables(i).ToString)
                 fItem.Close()
             Next
