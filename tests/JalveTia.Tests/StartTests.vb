@@ -31,7 +31,8 @@ Public Class StartTests
 
         Assert.NotEqual(0, run.ExitCode)
         Dim dump = run.Lines("A.MNS - Decoded/zzzz Dump.txt")
-        Assert.Equal("0" & vbTab & "0" & vbTab & "0" & vbTab & "1" & vbTab & "2" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab, dump(dump.Length - 3))
+        ' The second record's row, the last but one written.
+        Assert.Equal(String.Join(vbTab, "0", "0", "0", "1", "2", "0", "0", "0", "0", "0", ""), dump(dump.Length - 3))
     End Sub
 
 End Class
