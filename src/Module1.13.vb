@@ -28,6 +28,7 @@ Partial Module Module1
                 objCharactersDictionaryHTML.Add(varLine(2), "<img src=""FONT" & varLine(0) & "-" & Pad(varLine(1), 3, "0") & ".bmp"" />")
             End If
         Loop
+        objTextStream.Close()
         ' These fixed codes are added after the file rows, so the file must not contain them; a
         ' duplicate key makes Add raise an error.
         objCharactersDictionaryHTML.Add("E034", "{Half width alignment}" & vbNewLine)
@@ -97,7 +98,7 @@ Partial Module Module1
         End Property
         Public ReadOnly Property MaximumComponentValue
             Get
-                MaximumComponentValue = intBitsPerComponent
+                MaximumComponentValue = 2 ^ intBitsPerComponent - 1
             End Get
         End Property
         Public Function GetBMPData()

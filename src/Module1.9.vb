@@ -18,6 +18,7 @@ Partial Module Module1
         If parrCompressedBytes(0) <> 80 Or parrCompressedBytes(1) <> 82 Or parrCompressedBytes(2) <> 83 Or parrCompressedBytes(3) <> 51 _
                  Or parrCompressedBytes(4) <> 0 Or parrCompressedBytes(5) <> 0 Or parrCompressedBytes(6) <> 0 Or parrCompressedBytes(7) <> 1 Then
             MsgBox("Not a PRS3 item !")
+            Throw New System.IO.InvalidDataException
         End If
 
         intUnCompressedSize = (parrCompressedBytes(8) * 256 + parrCompressedBytes(9)) * 65536 + (parrCompressedBytes(10) * 256 + parrCompressedBytes(11))

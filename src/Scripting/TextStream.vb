@@ -25,9 +25,8 @@ Friend Class FileSystemObject
                 If newfile Then
                     Return New TextStream(System.IO.File.Create(filename))
                 Else
-                    ' OpenWrite keeps existing content, so bytes past the written end stay in the
-                    ' file.
-                    Return New TextStream(System.IO.File.OpenWrite(filename))
+                    ' Create empties an existing file, so no bytes of its old content stay.
+                    Return New TextStream(System.IO.File.Open(filename, System.IO.FileMode.Create, System.IO.FileAccess.Write))
                 End If
             ' ForAppending and any other mode are rejected.
             Case Else
@@ -57,15 +56,16 @@ Class TextStream
     End Sub
 
     ''' <summary>
-    ''' Each byte becomes the char with the same code, so byte 233 reads as "é".
+    ''' Each byte becomes the char with the same code, so byte 233 reads as "é". Near the end of
+    ''' the file only the bytes left are read.
     ''' </summary>
     Function Read(ByVal characters) As String
         Dim c(characters - 1) As Char
         Dim d() As Byte = br.ReadBytes(characters)
-        For i As Object = 0 To characters - 1
+        For i As Object = 0 To d.Length - 1
             c(i) = ChrW(d(i))
         Next
-        Return New String(c)
+        Return New String(c, 0, d.Length)
     End Function
 
     ''' <summary>
@@ -76,13 +76,13 @@ Class TextStream
         Do
             Dim i As Integer = fs.ReadByte()
             If i = 13 Then
-                i = br.ReadByte()
+                i = fs.ReadByte()
                 If i = 10 Then
                     Exit Do
                 Else
                     ' A lone CR ends the line too, and stepping back one byte keeps the following
-                    ' character for the next read.
-                    fs.Seek(-1, System.IO.SeekOrigin.Current)
+                    ' character for the next read; a CR at the end of the stream has none.
+                    If i <> -1 Then fs.Seek(-1, System.IO.SeekOrigin.Current)
                     Exit Do
                 End If
             ElseIf i = 10 OrElse i = -1 Then
@@ -103,13 +103,14 @@ Class TextStream
     End Function
 
     ''' <summary>
-    ''' Writes one byte per char, so only codes 0–255 round-trip with Read.
+    ''' Writes one byte per char, so only codes 0–255 round-trip with Read; a char above 255 is
+    ''' written as "?".
     ''' </summary>
     Sub Write(ByVal s As String)
         Dim l As Integer = Len(s) - 1
         Dim b(l) As Byte
         For i As Object = 0 To l
-            b(i) = AscW(s.Chars(i))
+            b(i) = If(AscW(s.Chars(i)) > 255, AscW("?"), AscW(s.Chars(i)))
         Next
         fs.Write(b, 0, b.Length)
     End Sub

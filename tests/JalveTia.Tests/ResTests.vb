@@ -32,10 +32,11 @@ Public Class ResTests
 
     <Fact>
     Public Sub ArchiveDecodesEveryBlockThroughTheCharacterTables()
+        ' The table's last row ends with a lone CR.
         Dim tables As New Dictionary(Of String, String) From {
             {"RLOWFIX.BIN-Fonts-UTF8.txt", "Font" & vbTab & "Glyph" & vbTab & "Code" & vbTab & "Text" & vbCrLf &
                 "0" & vbTab & "0" & vbTab & "41" & vbTab & "A" & vbCrLf & "0" & vbTab & "1" & vbTab & "42" & vbTab & "B" & vbCrLf &
-                "2" & vbTab & "2" & vbTab & "E101" & vbTab & "é" & vbCrLf}}
+                "2" & vbTab & "2" & vbTab & "E101" & vbTab & "é" & vbCr}}
         Dim run As New Run(New Dictionary(Of String, Byte()) From {{"RLOWFIX.BIN", Archive(&H41, &H42, &HE1, 1, 0)}}, tables)
         Const folder = "RLOWFIX.BIN - Decoded/"
 

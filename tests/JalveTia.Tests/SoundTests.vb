@@ -28,4 +28,16 @@ Public Class SoundTests
         Assert.Equal({7, 8, 9}, run.Bytes(folder & "1DataID1IDNumber2.bin"))
     End Sub
 
+    <Fact>
+    Public Sub ShortSalGivesThePaddingBytesLeft()
+        ' One DataID 1 block of 3 bytes, then only 2 of the 2752 padding bytes.
+        Dim map = New Data().B(&H12, 0).W(0).B(0, 0).W(3).B(&HFF)
+        Dim run As New Run(New Dictionary(Of String, Byte()) From {{"SNDLEV02.MAP", map.ToArray()}, {"SNDLEV02.SAL", New Byte() {1, 2, 3, 4, 5}}})
+        Const folder = "SNDLEV02.SAL - Decoded/SALPart"
+
+        Assert.Equal(0, run.ExitCode)
+        Assert.Equal({1, 2, 3}, run.Bytes(folder & "0DataID1IDNumber2.bin"))
+        Assert.Equal({4, 5}, run.Bytes(folder & "0PaddingAfterFirstEntry.bin"))
+    End Sub
+
 End Class
