@@ -5,7 +5,8 @@ Public Class ImageTests
         ' A 3x2 image at 8 bits with 256 colours, then a 4x2 one at 4 bits with 16.
         Dim images = New Data().S("PP").W(3, 2).W(0, &H1F).Zeros(508).B(1, 0, 2, 0, 3, 1) _
             .S("pp").W(4, 2).W(0, 0, &H7C00).Zeros(26).B(&H20, 0, 0, &H2)
-        Dim run As New Run(New Dictionary(Of String, Byte()) From {{"PICTURES.DAT", New Data().S("Pp").ToArray()}, {"PPICS", images.ToArray()}})
+        ' PPZ, cut short after its width, stops the run; PPICS's dump must be complete all the same.
+        Dim run As New Run(New Dictionary(Of String, Byte()) From {{"PICTURES.DAT", New Data().S("Pp").ToArray()}, {"PPICS", images.ToArray()}, {"PPZ", New Data().S("PP").W(3).ToArray()}})
         Const folder = "PPICS - Decoded/"
 
         Dim first = run.Image(folder & "Item 0.bmp")
