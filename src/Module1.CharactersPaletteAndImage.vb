@@ -29,8 +29,8 @@ Partial Module Module1
             End If
         Loop
         objTextStream.Close()
-        ' These fixed codes are added after the file rows, so the file must not contain them; a
-        ' duplicate key makes Add raise an error.
+        ' These fixed codes are added after the file rows, so they replace any row of the file
+        ' with the same code.
         objCharactersDictionaryHTML.Add("E034", "{Half width alignment}" & vbNewLine)
         objCharactersDictionary.Add("E034", "{Half width alignment}" & vbNewLine)
         objCharactersDictionaryHTML.Add("E0FE", "{Void}" & vbNewLine)
@@ -49,8 +49,8 @@ Partial Module Module1
         objCharactersDictionary.Add("030003", "{Set color Red}" & vbNewLine)
 
         objTextStream = objFileSystemObject.OpenTextFile(strScriptPath & "\FONT256.S2D-Font-UTF8.txt", 1, True)
-        ' Reads exactly 242 lines into slots 0 to 241; a shorter file raises an error at end of
-        ' stream, and the array needs at least 242 slots.
+        ' Reads exactly 242 lines into slots 0 to 241; past the end of a shorter file ReadLine
+        ' gives "", and the array needs at least 242 slots.
         For varNextChar = 0 To 241
             arrFont256S2DUTF8Chars(varNextChar) = objTextStream.ReadLine
         Next

@@ -15,7 +15,6 @@ Partial Module Module1
 		Dim lngStartOffsets(19) As Object
 		Dim lngSizes(19) As Object
 		Dim bytRepackedData As Object
-		'UPGRADE_WARNING: Array has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="0EF00CED"'
 		Dim bytRawData() As Object
 
 		Dim lngItemNumber As Object
@@ -119,9 +118,7 @@ Partial Module Module1
 		Dim lngPalette As Object
 		Dim objImage As Object
 		
-		'UPGRADE_WARNING: Array has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="0EF00CED"'
 		Dim bytRepackedData(1012) As Object
-		'UPGRADE_WARNING: Array has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="0EF00CED"'
 		Dim bytPRS3Data(0) As Object
 		
 		Dim lngCurrentSourcePosition As Object

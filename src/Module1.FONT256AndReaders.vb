@@ -5,7 +5,7 @@ Partial Module Module1
 
     Private Endian As Object
     '   ///////////////////////////////////////
-    '   //        'FONT256S2D.DAT' decoder   ///
+    '   //        'FONT256.S2D' decoder      ///
     '   ///////////////////////////////////////
     Public Sub DecodeFONT256S2D(ByVal pstrFolder As Object, ByVal pstrFileName As Object, ByVal pstrOutputFolder As Object)
 

@@ -78,7 +78,7 @@ Partial Module Module1
             objAssociations(iC, 0) = ReadByteOfData()
             objAssociations(iC, 1) = ReadByteOfData()
             ' Keyed by image index with the palette number as value; a palette byte of 255 adds no
-            ' entry, and Dictionary.Add raises an error if the same image index is added twice.
+            ' entry, and a later Add of the same image index replaces its palette number.
             If objAssociations(iC, 0) <> 255 Then objImageIndexesDictionary.Add(objAssociations(iC, 1), objAssociations(iC, 0))
 
             objDumpFile.WriteLine(objAssociations(iC, 0) & vbTab & objAssociations(iC, 1))
@@ -238,7 +238,7 @@ Partial Module Module1
             Next iJ
 
             ' Palettes are keyed by field 2. Records whose field 7 is 0 reuse the palette already
-            ' stored for the same key, and a second nonzero field 7 for a key raises an error.
+            ' stored for the same key, and a later nonzero field 7 for a key replaces it.
             If objImageOnFloorDefinition(iC, 7) <> 0 Then objImageOnFloorPalettes.Add(objImageOnFloorDefinition(iC, 2), objImageOnFloorDefinition(iC, 7))
 
             objDumpFile.WriteLine(strTempDump)

@@ -1,8 +1,6 @@
 Partial Module Module1
 
-    '/*
-    '   Decodes the compression used for PRS3
-    ' */
+    ' Decodes the compression used for PRS3.
     Public Sub DecodePRS3(ByVal parrCompressedBytes As Object, ByRef parrUnCompressedBytes() As Object, ByVal pobjDumpFile As Object)
 
         Dim intLowByte As Object, intTmp As Object, intCompressedSize As Object

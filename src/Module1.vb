@@ -543,8 +543,8 @@ Partial Module Module1
             Next
 
             If Structure2Array(i, 7) <> 0 Then
-                ' Scripting.Dictionary.Add raises an error on an existing key, so two descriptors
-                ' with the same field 2 and a nonzero field 7 stop the decode.
+                ' Dictionary.Add replaces an existing key's value, so of two descriptors with the
+                ' same field 2 and a nonzero field 7 the later one's field 7 is kept.
                 dict.Add(Structure2Array(i, 2), Structure2Array(i, 7))
             End If
 
