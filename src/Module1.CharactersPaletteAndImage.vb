@@ -13,9 +13,9 @@ Partial Module Module1
         Dim varLine As Object
         Dim varNextChar As Object
 
-        ' Mode 1 opens for reading, and True creates an empty file if it is missing, so a missing
+        ' ForReading with True creates an empty file if it is missing, so a missing
         ' table gives an empty dictionary rather than an error.
-        objTextStream = objFileSystemObject.OpenTextFile(strScriptPath & "\RLOWFIX.BIN-Fonts-UTF8.txt", 1, True)
+        objTextStream = objFileSystemObject.OpenTextFile(strScriptPath & "\RLOWFIX.BIN-Fonts-UTF8.txt", Scripting.IOMode.ForReading, True)
         objTextStream.ReadLine()
         Do While Not objTextStream.AtEndOfStream
             ' Rows are tab-separated: font number, glyph index, code, plain text. Any row with a
@@ -48,7 +48,7 @@ Partial Module Module1
         objCharactersDictionaryHTML.Add("030003", "{Set color Red}" & vbNewLine)
         objCharactersDictionary.Add("030003", "{Set color Red}" & vbNewLine)
 
-        objTextStream = objFileSystemObject.OpenTextFile(strScriptPath & "\FONT256.S2D-Font-UTF8.txt", 1, True)
+        objTextStream = objFileSystemObject.OpenTextFile(strScriptPath & "\FONT256.S2D-Font-UTF8.txt", Scripting.IOMode.ForReading, True)
         ' Reads exactly 242 lines into slots 0 to 241; past the end of a shorter file ReadLine
         ' gives "", and the array needs at least 242 slots.
         For varNextChar = 0 To 241

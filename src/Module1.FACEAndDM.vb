@@ -26,14 +26,14 @@ Partial Module Module1
 		
 		Console.WriteLine(pstrFileName)
 		'Open Source File
-		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 		
 		'Create output folder
 		If Not objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") Then
 			objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
 		End If
 		
-		objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", 2, True)
+		objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 		
 		' Header reads advance the file position, so none may be dropped or reordered, even the
 		' values that are only logged.
@@ -129,14 +129,14 @@ Partial Module Module1
 
 		'Open Source File
 		Console.WriteLine(pstrFileName)
-		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 		
 		'Create output folder
 		If Not objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") Then
 			objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
 		End If
 			
-		objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", 2, True)
+		objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
 		' Everything before the palette is skipped; only the one image at this fixed position is
 		' decoded.

@@ -45,7 +45,7 @@ Partial Module Module1
 
         ' objFileSystemObject is not assigned here and must be set before this is called. The Read
         ' helpers all read from objDataFile, so it must stay open until the last read.
-        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 
         ' No separator is added after pstrOutputFolder, so it must end with a backslash.
         ' pstrFolder gets one in the open above.
@@ -55,7 +55,7 @@ Partial Module Module1
 
         End If
 
-        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", 2, True)
+        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
         objDumpFile.WriteLine("File Signature: " & objDataFile.Read(16))
         Dim intMapAndPageOffsets(59) As Object

@@ -34,13 +34,13 @@ Partial Module Module1
 
         Console.WriteLine(pstrFileName)
 
-        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 
         ' pstrOutputFolder is joined to the file name with no separator, so it must already end
         ' with a backslash.
         If Not objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
 
-        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\" & "zzzz Dump.txt", 2, True)
+        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\" & "zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
         ' Skips a 2048-byte header before the item table.
         objDataFile.Read(2048)
@@ -297,7 +297,7 @@ Partial Module Module1
 
         'Data is unknown, but we need to keep track of position in file, so we can get to the next section!
 
-        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\" & "LastSection.bin", 2, True)
+        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\" & "LastSection.bin", Scripting.IOMode.ForWriting, True)
 
         ' Copies the 632 bytes unchanged.
         fItem.Write(objDataFile.Read(632))

@@ -136,9 +136,8 @@ Partial Module Module1
             Dim fso As Scripting.FileSystemObject
             Dim stream As Scripting.TextStream
             fso = New Scripting.FileSystemObject
-            ' Mode 2 opens the file for writing and replaces an existing file. True creates the
-            ' file if it is missing.
-            stream = fso.OpenTextFile(pstrFileName, 2, True)
+            ' ForWriting replaces an existing file. True creates the file if it is missing.
+            stream = fso.OpenTextFile(pstrFileName, Scripting.IOMode.ForWriting, True)
             stream.Write(objBuilder.ToString)
             stream.Close()
 

@@ -18,15 +18,15 @@ Partial Module Module1
 
 		Console.WriteLine((pstrFileName))
 
-		objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\") & pstrFileName, 1, False)
+		objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\") & pstrFileName, Scripting.IOMode.ForReading, False)
 
 		' pstrOutputFolder is joined with no separator, so it must end with one.
 		If Not (objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded")) Then
 			objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
 		End If
 
-		' Mode 2 with True creates the dump or overwrites it.
-		objDumpFile = objFileSystemObject.OpenTextFile((pstrOutputFolder & pstrFileName) & " - Decoded\zzzz Dump.txt", 2, True)
+		' ForWriting with True creates the dump or overwrites it.
+		objDumpFile = objFileSystemObject.OpenTextFile((pstrOutputFolder & pstrFileName) & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
 		objDumpFile.WriteLine("File Signature: " & objDataFile.Read(4))
 		objDumpFile.WriteLine("File size: " & ReadDWordOfData())

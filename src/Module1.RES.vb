@@ -49,12 +49,11 @@ Partial Module Module1
         Console.WriteLine(pstrFileName)
 
 
-        ' Mode 1 opens the file for reading and 2 opens it for writing. True lets a write open
-        ' create the file.
-        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+        ' True lets a ForWriting open create the file.
+        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 
         If objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") = False Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
-        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", 2, True)
+        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
         Dim intItemID, intFileSize, intOffsetOfData
 
@@ -104,7 +103,7 @@ Partial Module Module1
 
                     'This is the TITLE.CG file
                     'The image is stored as 8x8 tiles
-                    f128X128 = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName & "\..\TITLE.CG", 1, False)
+                    f128X128 = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName & "\..\TITLE.CG", Scripting.IOMode.ForReading, False)
                     'Load all the tiles, and put it in a form of 1x [numberoftiles]
                     ReDim f128X128ListOfTiles(5248)
                     ' Reads 5249 tiles of 8x8 at 4 bits per pixel, 32 bytes each, from TITLE.CG in
@@ -256,7 +255,7 @@ Partial Module Module1
                         Next
                     Next
 
-                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\SPLL" & i & " (Spell descriptors).htm", 2, True)
+                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\SPLL" & i & " (Spell descriptors).htm", Scripting.IOMode.ForWriting, True)
                     fItem.WriteLine("<html><head>" & vbNewLine & "<meta http-equiv=""Content-Type"" content=""text/html; charset=utf-8"" /></head><body><h1>Spell descriptors</h1>")
                     fItem.WriteLine("<table>" & vbNewLine & "<tr><th>Index</th><th>Symbols (images)</th><th>Symbols (text)</th><th>Unknown1?</th><th>Improved skill</th><th>Duration?</th><th>Unknown2?</th><th>Unknown3?</th><th>Unknown4?</th><th>Unknown5?</th><th>Unknown6?</th><th>Spell name (Images)</th><th>Spell name (Text)</th></tr>")
                     For ii = 0 To (&H19 - 1)
@@ -334,7 +333,7 @@ Partial Module Module1
                     Next
 
                     ' Written here because names need both PLRD bytes and the TABL keys.
-                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\PLRD" & i & " (Champion descriptors).htm", 2, True)
+                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\PLRD" & i & " (Champion descriptors).htm", Scripting.IOMode.ForWriting, True)
                     fItem.WriteLine("<html><head>" & vbNewLine & "<meta http-equiv=""Content-Type"" content=""text/html; charset=utf-8"" /></head><body><h1>Champion descriptors</h1>")
                     fItem.WriteLine("<table>" & vbNewLine & "<tr><th>Index</th><th>Champion Name (images)</th><th>Champion Name (text)</th><th>Health</th><th>Stamina</th><th>Mana</th><th>Luck</th><th>Strength</th><th>Dexterity</th><th>Wisdom</th><th>Vitality</th><th>Anti-Magic</th><th>Anti-Fire</th><th>Fighter level</th><th>Ninja level</th><th>Priest level</th><th>Wizard level</th><th>Genre</th><th>Item in left hand</th><th>Item in right hand</th><th>Item in head</th><th>Item in torso</th><th>Item in legs</th><th>Item in feet</th><th>Item in neck</th><th>Item in backpack 1</th><th>Item in backpack 2</th><th>Item in backpack 3</th></tr>")
 
@@ -400,7 +399,7 @@ Partial Module Module1
                     Dim colMatches
                     Dim arrDecodedTextData()
 
-                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\TEXT" & i & ".htm", 2, True)
+                    fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\TEXT" & i & ".htm", Scripting.IOMode.ForWriting, True)
                     fItem.Write("<html><head>" & vbNewLine & "<meta http-equiv=""Content-Type"" content=""text/html; charset=utf-8"" /></head><body><h1>")
                     ' The heading depends on the block's position, 3 to 7. Other positions open an
                     ' h1 that is never closed.
@@ -591,11 +590,11 @@ Partial Module Module1
                     ' Unknown blocks are dumped raw. The size is the offset gap minus 8: offsets
                     ' 2000 and 2600 give 592 bytes. The last block ends at the header's file size.
                     If i <> (intNumberOfParts - 1) Then
-                        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\Item " & i & "-" & strBlockID(i) & " " & intBlockFileSize(i) & ".bin", 2, True)
+                        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\Item " & i & "-" & strBlockID(i) & " " & intBlockFileSize(i) & ".bin", Scripting.IOMode.ForWriting, True)
                         fItem.Write(objDataFile.Read(intBlockOffset(i + 1) - intBlockOffset(i) - 8))
                         fItem.Close()
                     Else
-                        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\Item " & i & "-" & strBlockID(i) & " " & intBlockFileSize(i) & ".bin", 2, True)
+                        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\Item " & i & "-" & strBlockID(i) & " " & intBlockFileSize(i) & ".bin", Scripting.IOMode.ForWriting, True)
                         fItem.Write(objDataFile.Read(intFileSize - intBlockOffset(i) - 8))
                         fItem.Close()
 

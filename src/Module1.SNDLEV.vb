@@ -53,14 +53,14 @@ Partial Module Module1
 
         'Open the data file in order to decode it:
         objDataFile = objFileSystemObject.OpenTextFile( _
-          pstrFolder & "\" & pstrFileName, 1 _
+          pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading _
           )
 
         'Open the SAL file in order to read the sound data from it:
         objSAL = objFileSystemObject.OpenTextFile( _
           pstrFolder & "\" & _
           Replace(UCase(strFileName), ".MAP", ".SAL"), _
-          1 _
+          Scripting.IOMode.ForReading _
           )
 
         'If the output folder doesn't exist yet...:
@@ -75,7 +75,7 @@ Partial Module Module1
 
         'Open the dump file in order to write to it:
         objDumpFile = objFileSystemObject.OpenTextFile( _
-          pstrOutputFolder & Replace(UCase(strFileName), ".MAP", ".SAL") & " - Decoded\zzzz Dump.txt", 2, True _
+          pstrOutputFolder & Replace(UCase(strFileName), ".MAP", ".SAL") & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True _
           )
 
         ' These legend lines describe the codes found in the DataID and ID number columns below.
@@ -362,7 +362,7 @@ Partial Module Module1
                           "BPS" & _
                           (8 * intBytesPerSample) & _
                           ".wav", _
-                          2, True)
+                          Scripting.IOMode.ForWriting, True)
 
                         ' Every WAV is written at a fixed 11025 Hz.
                         objSoundFile.Write(BuildWAVHeader( _
@@ -443,7 +443,7 @@ Partial Module Module1
                   "IDNumber" & _
                   intIDNumber & _
                   ".bin", _
-                  2, True)
+                  Scripting.IOMode.ForWriting, True)
 
 
                 ' Other DataIDs are copied raw, intAreaSize bytes from the current SAL position.
@@ -469,7 +469,7 @@ Partial Module Module1
                   "\SALPart" & _
                   intNumberOfZeroesToSkip & _
                   "PaddingAfterFirstEntry.bin", _
-                  2, True)
+                  Scripting.IOMode.ForWriting, True)
 
                 objPaddingAfterFirstEntry.Write(objSAL.Read(2752))
 

@@ -23,12 +23,12 @@ Partial Module Module1
         System.Console.WriteLine(pstrFileName)
 
         'Open the data file and output files
-        objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\" & pstrFileName), 1, False)
+        objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\" & pstrFileName), Scripting.IOMode.ForReading, False)
         ' The output paths are joined with no separator, so pstrOutputFolder must already end with
         ' one; pstrFolder gets its "\" added here.
         If objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") = False Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
-        ' Mode 2 opens for writing and True creates the file, so an existing dump is replaced.
-        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", 2, True)
+        ' ForWriting with True creates the file, so an existing dump is replaced.
+        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
 
         'Header
@@ -168,7 +168,7 @@ Partial Module Module1
 
         System.Console.WriteLine(pstrFileName)
 
-        objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\" & pstrFileName), 1, False)
+        objDataFile = objFileSystemObject.OpenTextFile((pstrFolder & "\" & pstrFileName), Scripting.IOMode.ForReading, False)
         If objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & " - Decoded") = False Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
 
 

@@ -30,7 +30,7 @@ Partial Module Module1
 		
 		System.Console.WriteLine(pstrFileName)
 		
-		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+		objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 		
 		' The output folder is joined without a separator, so it must end with a backslash.
 		If Not objFileSystemObject.FolderExists(pstrOutputFolder & "SMAPxxBIN - Decoded") Then

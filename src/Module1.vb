@@ -71,7 +71,7 @@ Partial Module Module1
                 DecodeFONT256S2D(strSourceFolder, strFileName, strOutputFolder)
             ElseIf FileLen(varFile) >= 2 Then
                 ' Any other file is decoded as raw images when it starts with PP or pp.
-                objDataFile = objFileSystemObject.OpenTextFile(varFile, 1)
+                objDataFile = objFileSystemObject.OpenTextFile(varFile, Scripting.IOMode.ForReading)
                 strName = objDataFile.Read(2)
                 objDataFile.Close()
                 If strName = "PP" Or strName = "pp" Then DecodeRawPPpp(strSourceFolder, strFileName, strOutputFolder)
@@ -83,7 +83,7 @@ Partial Module Module1
             arrTables = New Object() {objStructure1A, objStructure1B, objStructure1C, objStructure1E, objStructure1Fa, objStructure1Fb, objStructure1Fc, objStructure1Fd, objStructure1Fe, objStructure1Ff, objStructure1G1, objStructure1G2, objStructure2, objStructure3a, objStructure3b, objStructure3c, strCommonReport}
             arrNames = Split("Structure1A Structure1B Structure1C Structure1E Structure1Fa Structure1Fb Structure1Fc Structure1Fd Structure1Fe Structure1Ff Structure1G1 Structure1G2 Structure2 Structure3a Structure3b Structure3c CommonReport")
             For i = 0 To UBound(arrTables)
-                fItem = objFileSystemObject.OpenTextFile(strOutputFolder & arrNames(i) & ".txt", 2, True)
+                fItem = objFileSystemObject.OpenTextFile(strOutputFolder & arrNames(i) & ".txt", Scripting.IOMode.ForWriting, True)
                 fItem.Write(arrTables(i).ToString)
                 fItem.Close()
             Next
@@ -124,8 +124,8 @@ Partial Module Module1
 
         Console.WriteLine(pstrFileName)
 
-        ' Mode 1 opens for reading, and False stops a missing file from being created.
-        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, 1, False)
+        ' ForReading with False stops a missing file from being created.
+        objDataFile = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName, Scripting.IOMode.ForReading, False)
 
         ' Output paths append the file name directly to pstrOutputFolder, so pstrOutputFolder must
         ' end in a separator. pstrFolder gets one added.
@@ -133,8 +133,8 @@ Partial Module Module1
             objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & " - Decoded")
         End If
 
-        ' Mode 2 with True creates the dump or overwrites it on each run.
-        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\zzzz Dump.txt", 2, True)
+        ' ForWriting with True creates the dump or overwrites it on each run.
+        objDumpFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\zzzz Dump.txt", Scripting.IOMode.ForWriting, True)
 
 
 
@@ -178,7 +178,7 @@ Partial Module Module1
 
         'Read in Structure1
 
-        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Structure1.bin", 2, True)
+        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Structure1.bin", Scripting.IOMode.ForWriting, True)
 
         For i = 0 To UBound(Structure1Array1)
             Structure1Array1(i) = ReadByteOfData
@@ -635,7 +635,7 @@ Partial Module Module1
         ' many texture bytes are read shifts this block.
         objDumpFile.WriteLine(vbCrLf & "*** Block: Structure3")
 
-        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Structure3.bin", 2, True)
+        fItem = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Structure3.bin", Scripting.IOMode.ForWriting, True)
 
         For i = 0 To UBound(Structure3Array1)
             Structure3Array1(i) = ReadByteOfData
@@ -863,7 +863,7 @@ Partial Module Module1
 
             ' There is one file per model index, overwritten on each run. Texture URLs are
             ' relative, so the BMPs must stay in this folder.
-            objX3DFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Model" & i & ".x3d", 2, True)
+            objX3DFile = objFileSystemObject.OpenTextFile(pstrOutputFolder & pstrFileName & " - Decoded" & "\Model" & i & ".x3d", Scripting.IOMode.ForWriting, True)
 
             objX3DFile.Write(strOutput)
 
