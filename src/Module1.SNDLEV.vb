@@ -8,10 +8,10 @@ Partial Module Module1
     Public Sub DecodeSNDLEVxxMAP(ByVal pstrFolder, ByVal pstrFileName, ByVal pstrOutputFolder)
 
         Dim intDataByte
-        Dim intDataLength
+        Dim intEntriesOffset
 
         Dim intDataID
-        Dim intNumberOfZeroesToSkip
+        Dim intPartNumber
         Dim intIDNumber
 
         Dim intL
@@ -20,9 +20,9 @@ Partial Module Module1
 
         Dim intBytesPerSample
 
-        Dim intNumberOfEntries
+        Dim intEntryNumber
         Dim arrintEntrieAddress As Scripting.Dictionary
-        Dim intEntriesOffset
+        Dim intNumberOfEntries
         Dim intIndex
         Dim arrintEntries As Scripting.Dictionary
         Dim intNumberOfEntryBytes
@@ -31,7 +31,7 @@ Partial Module Module1
         Dim intIndexRelatedToEntries
         Dim strLine
 
-        Dim arrintBytesOutsideSampleArea
+        Dim arrintSampleAreaBytes
 
         Dim objSAL
 
@@ -42,9 +42,9 @@ Partial Module Module1
         Dim objPaddingAfterFirstEntry As Scripting.TextStream
 
         Dim intSoundSourceControl
-        Dim intCGB12
-        Dim intCGB3
-        Dim intSBP2
+        Dim intLayerStartAddress
+        Dim intLoopStartAddress
+        Dim intLoopEndAddress
         Dim intNumberOfSoundBytes
 
         Dim intSoundByte
@@ -93,8 +93,8 @@ Partial Module Module1
         ' legend.
         intDataByte = ReadByteOfData()
 
-        'Reset the NumberOfZeroesToSkip variable to 0:
-        intNumberOfZeroesToSkip = 0
+        'Reset the part number to 0:
+        intPartNumber = 0
 
         ' A header byte of &HFF ends the index. Each record is six bytes: header, start address (3
         ' bytes), L, area size (3 bytes).
@@ -131,45 +131,45 @@ Partial Module Module1
 
                 ' The first big-endian offset also gives the byte size of the offset table. For
                 ' example, &H0040 means 64 bytes, which is 32 entries.
-                intDataLength = _
+                intEntriesOffset = _
                   ((AscW(objSAL.Read(1)) * 256) + _
                   AscW(objSAL.Read(1)))
 
-                intNumberOfEntries = 0
+                intEntryNumber = 0
 
                 arrintEntrieAddress.Add( _
-                  intNumberOfEntries, _
-                  intDataLength _
+                  intEntryNumber, _
+                  intEntriesOffset _
                   )
 
-                intNumberOfEntries = intNumberOfEntries + 1
+                intEntryNumber = intEntryNumber + 1
 
                 ' intIndex counts bytes consumed from the start of this block; the 2 bytes of the
                 ' first offset are already read.
                 intIndex = 2
-                intEntriesOffset = intDataLength \ 2
+                intNumberOfEntries = intEntriesOffset \ 2
 
                 objDumpFile.WriteLine("intEntriesOffset : " & _
-                  intDataLength & vbNewLine & _
+                  intEntriesOffset & vbNewLine & _
                   "intNumberOfEntries : " & _
-                  intEntriesOffset)
+                  intNumberOfEntries)
 
-                Do While intIndex < intDataLength
+                Do While intIndex < intEntriesOffset
 
                     arrintEntrieAddress.Add( _
-                      intNumberOfEntries, _
+                      intEntryNumber, _
                       (((AscW(objSAL.Read(1)) * 256) + _
                       AscW(objSAL.Read(1)))) _
                       )
 
                     objDumpFile.WriteLine( _
                       arrintEntrieAddress.Item( _
-                      intNumberOfEntries) _
+                      intEntryNumber) _
                       )
 
                     intIndex = intIndex + 2
 
-                    intNumberOfEntries = intNumberOfEntries + 1
+                    intEntryNumber = intEntryNumber + 1
 
                 Loop
 
@@ -180,15 +180,15 @@ Partial Module Module1
                 arrintEntries = New Scripting.Dictionary
 
                 ' The first four entries are sized by the gap to the next offset. This needs at
-                ' least five offsets, so intDataLength must be at least 10.
-                For intNumberOfEntries = 0 To 3
+                ' least five offsets, so intEntriesOffset must be at least 10.
+                For intEntryNumber = 0 To 3
 
                     intNumberOfEntryBytes = _
                       arrintEntrieAddress.Item( _
-                      intNumberOfEntries + 1 _
+                      intEntryNumber + 1 _
                       ) - _
                       arrintEntrieAddress.Item( _
-                      intNumberOfEntries _
+                      intEntryNumber _
                       )
 
                     ReDim arrintEntry(intNumberOfEntryBytes - 1)
@@ -211,7 +211,7 @@ Partial Module Module1
 
                     Next
 
-                    arrintEntries.Add(intNumberOfEntries, arrintEntry)
+                    arrintEntries.Add(intEntryNumber, arrintEntry)
 
                     objDumpFile.WriteLine(strLine)
 
@@ -220,8 +220,8 @@ Partial Module Module1
                 ' Entries from 4 on are read back to back and their table offsets are not used.
                 ' Byte 2 holds the layer count minus one. For example, byte 2 = 1 gives 4 + 32 * 2
                 ' = 68 bytes.
-                For intNumberOfEntries = 4 To _
-                  intEntriesOffset - 1
+                For intEntryNumber = 4 To _
+                  intNumberOfEntries - 1
 
                     ReDim arrintEntry(3)
 
@@ -260,7 +260,7 @@ Partial Module Module1
 
                     Next
 
-                    arrintEntries.Add(intNumberOfEntries, arrintEntry)
+                    arrintEntries.Add(intEntryNumber, arrintEntry)
 
                     objDumpFile.WriteLine(strLine)
 
@@ -268,23 +268,23 @@ Partial Module Module1
 
                 ' The rest of the block is sample data. Its index equals the block offset minus
                 ' intIndex.
-                ReDim arrintBytesOutsideSampleArea((intAreaSize - intIndex) - 1)
+                ReDim arrintSampleAreaBytes((intAreaSize - intIndex) - 1)
 
-                For intNumberOfEntries = 0 To _
-                  (UBound(arrintBytesOutsideSampleArea))
+                For intEntryNumber = 0 To _
+                  (UBound(arrintSampleAreaBytes))
 
-                    arrintBytesOutsideSampleArea( _
-                      intNumberOfEntries _
+                    arrintSampleAreaBytes( _
+                      intEntryNumber _
                       ) = AscW(objSAL.Read(1))
 
                 Next
 
                 ' Only fields from the first 32-byte layer, bytes 6 to 13, are used.
-                For intNumberOfEntries = 4 To _
-                  intEntriesOffset - 1
+                For intEntryNumber = 4 To _
+                  intNumberOfEntries - 1
 
                     arrintEntry = arrintEntries.Item( _
-                      intNumberOfEntries _
+                      intEntryNumber _
                       )
 
                     ' Bit 4 of byte 7 set means 8-bit samples.
@@ -310,32 +310,32 @@ Partial Module Module1
                     ' This is a 20-bit offset from the block start. For example, byte 7 = &H13,
                     ' byte 8 = &H04, byte 9 = &H00 gives 3 * 65536 + 1024 = 197632. The same &H13
                     ' also sets the 8-bit flag.
-                    intCGB12 = _
+                    intLayerStartAddress = _
                       ((arrintEntry(7) And 15) * 65536) + _
                       (arrintEntry(8) * 256) + _
                       arrintEntry(9)
 
-                    intCGB3 = (arrintEntry(10) * 256) + _
+                    intLoopStartAddress = (arrintEntry(10) * 256) + _
                       arrintEntry(11)
 
-                    intSBP2 = (arrintEntry(12) * 256) + _
+                    intLoopEndAddress = (arrintEntry(12) * 256) + _
                       arrintEntry(13)
 
-                    ' SBP2 is the last sample index. For example, SBP2 = 999 at 16 bits gives 1000
-                    ' * 2 = 2000 bytes.
+                    ' The loop end address is the last sample index. For example, 999 at 16 bits
+                    ' gives 1000 * 2 = 2000 bytes.
                     intNumberOfSoundBytes = _
-                      (intSBP2 + 1) * _
+                      (intLoopEndAddress + 1) * _
                       intBytesPerSample
 
                     objDumpFile.WriteLine( _
                       "intSoundSourceControl : " & vbTab & _
                       intSoundSourceControl & vbTab & _
                       "intLayerStartAddress: " & vbTab & _
-                      intCGB12 & vbTab & _
+                      intLayerStartAddress & vbTab & _
                       "intLoopStartAddress: " & vbTab & _
-                      intCGB3 & vbTab & _
+                      intLoopStartAddress & vbTab & _
                       "intLoopEndAddress : " & vbTab & _
-                      intSBP2 & vbTab & _
+                      intLoopEndAddress & vbTab & _
                       "intNumberOfSoundBytes : " & vbTab & _
                       intNumberOfSoundBytes)
 
@@ -346,19 +346,16 @@ Partial Module Module1
                         objSoundFile = _
                           objFileSystemObject.OpenTextFile( _
                           pstrOutputFolder & _
-                          Replace(UCase(strFileName), ( _
-                          ".MAP"), ( _
-                          ".SAL"), 1, -1, vbBinaryCompare _
-                          ) & _
+                          Replace(UCase(strFileName), ".MAP", ".SAL") & _
                           " - Decoded" & _
                           "\SALPart" & _
-                          intNumberOfZeroesToSkip & _
+                          intPartNumber & _
                           "DataID" & _
                           intDataID & _
                           "IDNumber" & _
                           intIDNumber & _
                           "Sound" & _
-                          intNumberOfEntries & _
+                          intEntryNumber & _
                           "BPS" & _
                           (8 * intBytesPerSample) & _
                           ".wav", _
@@ -377,7 +374,7 @@ Partial Module Module1
                               (intNumberOfSoundBytes - 1)
 
                                 intSoundByte = _
-                                  arrintBytesOutsideSampleArea(intCGB12 - intIndex + intIndexRelatedToSound)
+                                  arrintSampleAreaBytes(intLayerStartAddress - intIndex + intIndexRelatedToSound)
 
                                 ' Stored samples are signed, while 8-bit WAV is unsigned, so the
                                 ' top bit is flipped. For example, 0 becomes 128 and &HFF becomes
@@ -409,11 +406,11 @@ Partial Module Module1
                                 ' Stored 16-bit samples are big-endian; each pair is written
                                 ' swapped for the little-endian WAV format.
                                 objSoundFile.Write( _
-                                  ChrW(arrintBytesOutsideSampleArea( _
-                                    ((intCGB12 - intIndex) + _
+                                  ChrW(arrintSampleAreaBytes( _
+                                    ((intLayerStartAddress - intIndex) + _
                                     (2 * intIndexRelatedToSound)) + 1)) & _
-                                  ChrW(arrintBytesOutsideSampleArea( _
-                                    (intCGB12 - intIndex) + _
+                                  ChrW(arrintSampleAreaBytes( _
+                                    (intLayerStartAddress - intIndex) + _
                                     (2 * intIndexRelatedToSound))) _
                                   )
 
@@ -431,13 +428,10 @@ Partial Module Module1
 
                 objDataBlockFile = objFileSystemObject.OpenTextFile( _
                   pstrOutputFolder & _
-                  Replace(UCase(strFileName), ( _
-                  ".MAP"), ( _
-                  ".SAL"), 1, -1, vbBinaryCompare _
-                  ) & _
+                  Replace(UCase(strFileName), ".MAP", ".SAL") & _
                   " - Decoded" & _
                   "\SALPart" & _
-                  intNumberOfZeroesToSkip & _
+                  intPartNumber & _
                   "DataID" & _
                   intDataID & _
                   "IDNumber" & _
@@ -456,18 +450,15 @@ Partial Module Module1
 
             ' The counter is 0 only for the first record. The 2752 bytes that follow its block are
             ' saved separately, so the next block starts after them.
-            If (intNumberOfZeroesToSkip = 0) Then
+            If (intPartNumber = 0) Then
 
                 objPaddingAfterFirstEntry = _
                   objFileSystemObject.OpenTextFile( _
                   pstrOutputFolder & _
-                  Replace(UCase(strFileName), ( _
-                  ".MAP"), ( _
-                  ".SAL"), 1, -1, vbBinaryCompare _
-                  ) & _
+                  Replace(UCase(strFileName), ".MAP", ".SAL") & _
                   " - Decoded" & _
                   "\SALPart" & _
-                  intNumberOfZeroesToSkip & _
+                  intPartNumber & _
                   "PaddingAfterFirstEntry.bin", _
                   Scripting.IOMode.ForWriting, True)
 
@@ -483,8 +474,8 @@ Partial Module Module1
             intDataByte = ReadByteOfData()
 
             ' This counter numbers the parts in the output file names.
-            intNumberOfZeroesToSkip = _
-              intNumberOfZeroesToSkip + 1
+            intPartNumber = _
+              intPartNumber + 1
 
         Loop
 
