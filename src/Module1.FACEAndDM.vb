@@ -8,7 +8,7 @@ Partial Module Module1
 	
 	Public Sub DecodeFACEBIN(ByVal pstrFolder, ByVal pstrFileName, ByVal pstrOutputFolder)
 		
-		Dim lngPalette As Object
+		Dim objPalette As Object
 		Dim objImage As Object
 		
 		Dim lngFileSize As Object
@@ -72,7 +72,7 @@ Partial Module Module1
 			
 			' Each item's palette sits just before its compressed data, so the palette read must
 			' come first.
-			lngPalette = LoadSaturnPalette(objDataFile, 64, 1)
+			objPalette = LoadSaturnPalette(objDataFile, 64, 1)
 			
 			objImage = New Image
 			objImage.SetProperties(56, 56, 8)
@@ -106,7 +106,7 @@ Partial Module Module1
 			Next 
 			
 			'Write the file
-			objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\ChampionFace" & lngItemNumber & ".bmp", lngPalette)
+			objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\ChampionFace" & lngItemNumber & ".bmp", objPalette)
 		Next 
 		objDataFile.Close()
 		objDumpFile.Close()
@@ -115,7 +115,7 @@ Partial Module Module1
 	
 	Public Sub DecodeDMBIN(ByVal pstrFolder, ByVal pstrFileName, ByVal pstrOutputFolder)
 		
-		Dim lngPalette As Object
+		Dim objPalette As Object
 		Dim objImage As Object
 		
 		Dim bytRepackedData(1012) As Object
@@ -143,7 +143,7 @@ Partial Module Module1
 		objDataFile.Read(231636)
 		
 		'Load in the palette
-		lngPalette = LoadSaturnPalette(objDataFile, 16, 1)
+		objPalette = LoadSaturnPalette(objDataFile, 16, 1)
 		
 		'Load in the file
 		For lngCurrentSourcePosition = 0 To UBound(bytRepackedData)
@@ -173,7 +173,7 @@ Partial Module Module1
 		Next 
 		
 		'Write the file
-		objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\PRS3Image.bmp", lngPalette)
+		objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\PRS3Image.bmp", objPalette)
 		objDataFile.Close()
 		objDumpFile.Close()
 		

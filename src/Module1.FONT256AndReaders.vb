@@ -13,7 +13,7 @@ Partial Module Module1
         Dim j As Object
         Dim k As Object
         Dim objImage() As Object
-        Dim objPaletteImage As Object
+        Dim objTilesetImage As Object
         Dim objImageClone As Object
         Dim intPalette As Object
         Dim intLoopX As Object
@@ -35,7 +35,6 @@ Partial Module Module1
         Dim intPatternNumber As Object
         Dim objSaturnPalette As Object
         Dim objTileImage As Object
-        Dim objTilesetImage As JalveTia.Module1.Image
         Dim intHorizontalPageNumber As Object
         Dim intVerticalPageNumber As Object
         Dim intPaletteNumber As Object
@@ -192,8 +191,8 @@ Partial Module Module1
 
         Next
 
-        objPaletteImage = New Image
-        objPaletteImage.SetProperties(8, 1936, 8)
+        objTilesetImage = New Image
+        objTilesetImage.SetProperties(8, 1936, 8)
 
         objDumpFile.WriteLine("Palette Number: " & ReadWordOfData())
 
@@ -212,12 +211,12 @@ Partial Module Module1
 
             objTileImage = objImage(i)
             ' Tile i lands at y = i × 8, so tile 241 fills rows 1928 to 1935.
-            objPaletteImage.PutImage(0, i * 8, objTileImage, False, False)
+            objTilesetImage.PutImage(0, i * 8, objTileImage, False, False)
             objTileImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT256S2D-" & Pad(i, 3, "0") & ".bmp", objSaturnPalette)
 
         Next 'i
 
-        objPaletteImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT256.S2D.bmp", objSaturnPalette)
+        objTilesetImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT256.S2D.bmp", objSaturnPalette)
 
         objDataFile.Close()
         objDumpFile.Close()
@@ -366,18 +365,18 @@ Partial Module Module1
 
     Public Function LoadSaturnPalette(ByVal pobjFile As Object, ByVal pintNumberOfColors As Object, ByVal pintEndian As Object) As Object
 
-        ' Loads colorization data for Saturn games.
+        ' Loads palette data for Saturn games.
         ' INPUTS:  pobjFile     - File to load from.
-        '          pintNumberOfColors - Number of colors to colorization (at currrent file pointer).
+        '          pintNumberOfColors - Number of colors to load (at current file pointer).
         '          pintEndian   - Endian of data. 1 = big endian, 0 = little endian.
-        ' RETURNS: Colorization data object with dimensions RGB, pintNumberOfColors.
+        ' RETURNS: Palette object with dimensions RGB, pintNumberOfColors.
 
         Dim intLoopX As Object
         Dim intLoopY As Object
         Dim intData As Object
-        Dim objColorization As Object = New Palette
+        Dim objPalette As Object = New Palette
 
-        objColorization.SetProperties(pintNumberOfColors, 5)
+        objPalette.SetProperties(pintNumberOfColors, 5)
 
         For intLoopY = 0 To pintNumberOfColors - 1
 
@@ -393,11 +392,11 @@ Partial Module Module1
 
             ' Bits 0–4, 5–9 and 10–14 fill the three components and bit 15 is dropped. For
             ' example, 0x7C1F gives 31, 0, 31.
-            objColorization.SetColor(intLoopY, intData And &H1F, (intData \ 32) And &H1F, (intData \ 1024) And &H1F, 0)
+            objPalette.SetColor(intLoopY, intData And &H1F, (intData \ 32) And &H1F, (intData \ 1024) And &H1F, 0)
 
         Next 'y
 
-        Return objColorization
+        Return objPalette
 
     End Function
 

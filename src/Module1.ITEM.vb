@@ -14,7 +14,7 @@ Partial Module Module1
         Dim objAssociations(255, 1)
         Dim objImageIndexesDictionary As Scripting.Dictionary
 
-        Dim objImageIndexes()
+        Dim objPalettes()
 
         Dim palCurrentPalette
 
@@ -65,10 +65,10 @@ Partial Module Module1
         ' Skips 520 bytes to reach the eight palettes.
         objDataFile.Read(520)
 
-        ReDim objImageIndexes(7)
+        ReDim objPalettes(7)
 
         For iC = 0 To 7
-            objImageIndexes(iC) = LoadSaturnPalette(objDataFile, 16, 1)
+            objPalettes(iC) = LoadSaturnPalette(objDataFile, 16, 1)
         Next iC
 
         objDumpFile.WriteLine("Associations palette / item image index")
@@ -210,7 +210,7 @@ Partial Module Module1
 
             ' The palette is the one associated with this image index, for files Image000 to
             ' Image222.
-            objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\" & "Image" & Pad(iC, 3, "0") & ".bmp", objImageIndexes(objImageIndexesDictionary(iC)))
+            objImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\" & "Image" & Pad(iC, 3, "0") & ".bmp", objPalettes(objImageIndexesDictionary(iC)))
         Next iC
 
         ' Skips &H580 (1408) bytes before the floor image definitions.

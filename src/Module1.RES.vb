@@ -36,7 +36,7 @@ Partial Module Module1
         Dim arrPreviousTranslatedString()
         Dim intPosition
         Dim intLenOfCode
-        Dim arrStringPalette
+        Dim objPalette
         Dim strDimension()
         Dim intImageHeight2
         Dim strDataValue As String
@@ -143,10 +143,10 @@ Partial Module Module1
 
 
                     'Create big image
-                    Dim objTitleTilemapBigImage
+                    Dim objTitlePalette
                     ' The 16-colour palette follows the last tilemap, so it has to be read only
                     ' after all five maps.
-                    objTitleTilemapBigImage = LoadSaturnPalette(objDataFile, 16, 1)
+                    objTitlePalette = LoadSaturnPalette(objDataFile, 16, 1)
                     objOneImage = New Image
                     ' 64 x 28 tiles of 8 pixels give 512 x 224.
                     objOneImage.SetProperties(512, 4 * 8 * 7, 4)
@@ -164,7 +164,7 @@ Partial Module Module1
                             Next
                         Next
                         If objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded") = False Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded")
-                        objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded\Item" & j & ".bmp", objTitleTilemapBigImage)
+                        objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded\Item" & j & ".bmp", objTitlePalette)
 
                     Next
 
@@ -172,7 +172,7 @@ Partial Module Module1
                 Case "PALT"
 
                     'Load palette data
-                    arrStringPalette = LoadSaturnPalette(objDataFile, 256, 1)
+                    objPalette = LoadSaturnPalette(objDataFile, 256, 1)
 
                     'The palette image itself, when shown, would appear like this:
                     objOneImage = New Image
@@ -184,7 +184,7 @@ Partial Module Module1
                             objOneImage.SetPixel(j, k, (16 * j) + k)
                         Next
                     Next
-                    objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\PALT" & i & ".bmp", arrStringPalette)
+                    objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\PALT" & i & ".bmp", objPalette)
 
 
                 Case "FONT"
@@ -203,7 +203,7 @@ Partial Module Module1
                     ReadWordOfData()
 
                     'Load palette data
-                    arrStringPalette = LoadSaturnPalette(objDataFile, 4, 1)
+                    objPalette = LoadSaturnPalette(objDataFile, 4, 1)
 
                     ' At 2 bits per pixel a row takes ceil(width / 4) bytes. A width of 10 takes 3
                     ' bytes.
@@ -229,7 +229,7 @@ Partial Module Module1
                         Next
                     Next
 
-                    objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT" & i & ".bmp", arrStringPalette)
+                    objOneImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT" & i & ".bmp", objPalette)
 
                     objOneSubImage = New Image
                     objOneSubImage.SetProperties(intNewWidth, intNewHeight, 4)
@@ -242,7 +242,7 @@ Partial Module Module1
                             Next
                         Next
 
-                        objOneSubImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT" & i & "-" & Pad(j, 3, "0") & ".bmp", arrStringPalette)
+                        objOneSubImage.ExportToBMP(pstrOutputFolder & pstrFileName & " - Decoded\FONT" & i & "-" & Pad(j, 3, "0") & ".bmp", objPalette)
                     Next
 
 

@@ -129,42 +129,42 @@ Partial Module Module1
     End Sub
 
     Sub DecodePP(ByVal pstrType As Object, ByVal pstrOutputFileName As Object)
-        Dim pintImageWidth, pintImageHeight As Object
-        Dim pintPaletteOffset As Object
-        Dim pintColor As Object
+        Dim intImageWidth, intImageHeight As Object
+        Dim objPalette As Object
+        Dim intColor As Object
 
-        pintImageWidth = ReadWordOfData()
-        pintImageHeight = ReadWordOfData()
+        intImageWidth = ReadWordOfData()
+        intImageHeight = ReadWordOfData()
 
-        objDumpFile.WriteLine("Image dimensions: " & pintImageWidth & "x" & pintImageHeight)
+        objDumpFile.WriteLine("Image dimensions: " & intImageWidth & "x" & intImageHeight)
 
-        Dim logImage As Object = New Image
+        Dim objImage As Object = New Image
 
         Select Case pstrType
             Case "PP" '8 bits per pixel, 0x100 byte palette
-                pintPaletteOffset = LoadSaturnPalette(objDataFile, 256, 1)
-                logImage.SetProperties(pintImageWidth, pintImageHeight, 8)
+                objPalette = LoadSaturnPalette(objDataFile, 256, 1)
+                objImage.SetProperties(intImageWidth, intImageHeight, 8)
                 ' j and k are module-level, so these loops overwrite the index DecodeCharacter
                 ' reads.
-                For j = 0 To pintImageHeight - 1
-                    For k = 0 To pintImageWidth - 1
-                        logImage.SetPixel(k, j, ReadByteOfData())
+                For j = 0 To intImageHeight - 1
+                    For k = 0 To intImageWidth - 1
+                        objImage.SetPixel(k, j, ReadByteOfData())
                     Next k
                 Next j
-                logImage.ExportToBMP(pstrOutputFileName, pintPaletteOffset)
+                objImage.ExportToBMP(pstrOutputFileName, objPalette)
 
             Case "pp" '4 bits per pixel, 0x10 byte palette
-                pintPaletteOffset = LoadSaturnPalette(objDataFile, 16, 1)
-                logImage.SetProperties(pintImageWidth, pintImageHeight, 4)
-                For j = 0 To pintImageHeight - 1
-                    For k = 0 To (pintImageWidth / 2) - 1
-                        pintColor = ReadByteOfData()
+                objPalette = LoadSaturnPalette(objDataFile, 16, 1)
+                objImage.SetProperties(intImageWidth, intImageHeight, 4)
+                For j = 0 To intImageHeight - 1
+                    For k = 0 To (intImageWidth / 2) - 1
+                        intColor = ReadByteOfData()
                         ' The high nibble is the left pixel, so byte 3A gives pixels 3 then A.
-                        logImage.SetPixel(2 * k, j, (pintColor \ 16) And &HF)
-                        logImage.SetPixel(2 * k + 1, j, pintColor And &HF)
+                        objImage.SetPixel(2 * k, j, (intColor \ 16) And &HF)
+                        objImage.SetPixel(2 * k + 1, j, intColor And &HF)
                     Next k
                 Next j
-                logImage.ExportToBMP(pstrOutputFileName, pintPaletteOffset)
+                objImage.ExportToBMP(pstrOutputFileName, objPalette)
 
             Case Else
                 ' Only the dimensions have been read for this image.
