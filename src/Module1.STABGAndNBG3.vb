@@ -10,13 +10,13 @@ Partial Module Module1
         Dim intIndex1
         Dim intIndex3, intIndex4
 
-        Dim lngValue1
-        Dim lngValue2, lngValue3
+        Dim lngTileNumber
+        Dim lngHorizontalFlip, lngVerticalFlip
 
         Dim lngSpriteSheetOffset, lngSpriteSheetSize
         Dim lngTilesOffset, lngTilesSize, lngBlockOffset, intBlockCount
-        Dim objItem1
-        Dim objItem2, objItem3, intSpriteWidth, intSpriteHeight, objPalette
+        Dim strBlockName
+        Dim lngFileSize, lngTilemapOffset, intSpriteWidth, intSpriteHeight, objPalette
 
         Dim objTilemap
 
@@ -32,8 +32,8 @@ Partial Module Module1
 
 
         'Header
-        objItem1 = objDataFile.Read(4)  'Block Name
-        objItem2 = ReadDWordOfData()    'File Size
+        strBlockName = objDataFile.Read(4)  'Block Name
+        lngFileSize = ReadDWordOfData()    'File Size
         lngSpriteSheetOffset = ReadDWordOfData()    'Sprite Sheet Offset
 
         lngSpriteSheetSize = ReadDWordOfData()  'Sprite Sheet Size
@@ -44,8 +44,8 @@ Partial Module Module1
         lngBlockOffset = ReadDWordOfData()      'Offset of part 3
         intBlockCount = ReadDWordOfData()       'Block Count
 
-        objDumpFile.WriteLine("BlockID: " & objItem1 & vbCrLf & _
-                                "FileSize: " & objItem2 & vbCrLf & _
+        objDumpFile.WriteLine("BlockID: " & strBlockName & vbCrLf & _
+                                "FileSize: " & lngFileSize & vbCrLf & _
                                 "OffsetPart1: " & lngSpriteSheetOffset & vbCrLf & _
                                 "SizePart1: " & lngSpriteSheetSize & vbCrLf & _
                                 "OffsetPart2: " & lngTilesOffset & vbCrLf & _
@@ -56,15 +56,15 @@ Partial Module Module1
         Dim arrTilemapOffsets(0)
 
         'Tilemap Offsets
-        objItem3 = -1
+        lngTilemapOffset = -1
         intIndex1 = 0
         ' A zero DWORD ends the offset table. If the first value is zero, the array keeps its
         ' single empty element.
-        Do While objItem3 <> 0
-            objItem3 = ReadDWordOfData()
-            If objItem3 <> 0 Then
+        Do While lngTilemapOffset <> 0
+            lngTilemapOffset = ReadDWordOfData()
+            If lngTilemapOffset <> 0 Then
                 ReDim Preserve arrTilemapOffsets(intIndex1)
-                arrTilemapOffsets(intIndex1) = objItem3
+                arrTilemapOffsets(intIndex1) = lngTilemapOffset
                 objDumpFile.WriteLine("Tilemap Offset #" & intIndex1 & ": " & arrTilemapOffsets(intIndex1))
             End If
 
@@ -132,21 +132,20 @@ Partial Module Module1
                 For k = 0 To intSpriteHeight - 1
                     ' This drops bit 0 and keeps 11 bits. For example, word 16484 \ 2 = 8242, And
                     ' 2047 = 50.
-                    lngValue1 = ((arrTilemapDimensions(((arrTilemapOffsets( _
+                    lngTileNumber = ((arrTilemapDimensions(((arrTilemapOffsets( _
                         intIndex1) - 48) / 2) + 2 + (intSpriteWidth * _
                         k) + j)) \ 2) And 2047
-                    ' Bit 14 of the same word is passed as the second PutImage argument; the third
-                    ' is always 0.
-                    lngValue2 = (((arrTilemapDimensions(((arrTilemapOffsets( _
+                    ' Bit 14 of the same word is the horizontal flip; there is no vertical flip.
+                    lngHorizontalFlip = (((arrTilemapDimensions(((arrTilemapOffsets( _
                             intIndex1) - 48) / 2) + 2 + (intSpriteWidth * _
                         k) + j)) \ 16384#) And 1)
-                    lngValue3 = 0
+                    lngVerticalFlip = 0
 
-                    objDumpFile.WriteLine(lngValue1 & vbTab & lngValue2 & _
-                                            vbTab & lngValue3)
+                    objDumpFile.WriteLine(lngTileNumber & vbTab & lngHorizontalFlip & _
+                                            vbTab & lngVerticalFlip)
 
                     objTilemap.PutImage(j * 8, k * 8, arrSpriteSheet( _
-                        lngValue1), lngValue2, lngValue3)
+                        lngTileNumber), lngHorizontalFlip, lngVerticalFlip)
                 Next
             Next
 

@@ -44,28 +44,28 @@ Partial Module Module1
 		
 		Dim lngSmapxxImageWidth As Object = ReadDWordOfData()
 		
-		Dim lngTile4bpp1_Size As Object = ReadDWordOfData()
+		Dim lngTileMapSize As Object = ReadDWordOfData()
 		Dim lngUnknown4 As Object = ReadDWordOfData()
 		Dim lngUnknown5 As Object = ReadDWordOfData()
 		Dim lngUnknown6 As Object = ReadDWordOfData()
-		Dim lngTile4bpp2_Size As Object = ReadDWordOfData()
+		Dim lngTileDataSize As Object = ReadDWordOfData()
 		
 		
 		' The table holds 2-byte entries, and the 80x76 tile grid below reads 6080 of them, so
 		' this size must be at least 12160.
-		Dim aryTile4bpp1_Pointer(lngTile4bpp1_Size / 2 - 1) 'Stores the pointer values for each sub-file in this file
+		Dim aryTileMap(lngTileMapSize / 2 - 1) 'Stores the tile map entries
 		Dim i As Object
-		For i = 0 To UBound(aryTile4bpp1_Pointer)
-			aryTile4bpp1_Pointer(i) = ReadWordOfData()
+		For i = 0 To UBound(aryTileMap)
+			aryTileMap(i) = ReadWordOfData()
 		Next 
 		
 		Dim aryPalette As Object = LoadSaturnPalette(objDataFile, 256, 1)
 		
 		'Get the 256-color palette; these SMAPxx_BIN files are always 256-color
 		
-		Dim arySmapxxPack(lngTile4bpp2_Size / 64 - 1) 'Stores the unpacked sub-files
+		Dim arySmapxxPack(lngTileDataSize / 64 - 1) 'Stores the 8x8 tiles
 		
-		Dim lngTileIndexBits1, lngTileIndexBits2, lngTileNumber As Object
+		Dim lngHorizontalFlip, lngVerticalFlip, lngTileNumber As Object
 		' Each tile is 64 bytes, so a 4096-byte block gives 64 tiles.
 		For i = 0 To UBound(arySmapxxPack) 'The rest of the file consists of 8x8 tiles with one byte per pixel, each byte being an index into the palette.
 			arySmapxxPack(i) = New Image
@@ -87,10 +87,10 @@ Partial Module Module1
 			For lngDestX = 0 To 79
 				' Bits 1 to 13 select the tile, and bits 14 and 15 are passed on separately; e.g.
 				' 49164 gives tile 6 with both bits set.
-				lngTileNumber = (aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 2) And 8191 ' Get the appropriate tile
-				lngTileIndexBits1 = (aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 16384) And 1 ' Get the first bit of the tile index
-				lngTileIndexBits2 = aryTile4bpp1_Pointer(lngDestY * 80 + lngDestX) \ 32768 ' Get the second bit of the tile index
-				MegaImage.PutImage(8 * lngDestX, 8 * lngDestY, arySmapxxPack(lngTileNumber), lngTileIndexBits1, lngTileIndexBits2)
+				lngTileNumber = (aryTileMap(lngDestY * 80 + lngDestX) \ 2) And 8191 ' Get the appropriate tile
+				lngHorizontalFlip = (aryTileMap(lngDestY * 80 + lngDestX) \ 16384) And 1 ' Bit 14: horizontal flip
+				lngVerticalFlip = aryTileMap(lngDestY * 80 + lngDestX) \ 32768 ' Bit 15: vertical flip
+				MegaImage.PutImage(8 * lngDestX, 8 * lngDestY, arySmapxxPack(lngTileNumber), lngHorizontalFlip, lngVerticalFlip)
 			Next 
 		Next 
 		
