@@ -3,9 +3,9 @@ Partial Module Module1
     ' Decodes the compression used for PRS3.
     Public Sub DecodePRS3(ByVal parrCompressedBytes As Object, ByRef parrUnCompressedBytes() As Object, ByVal pobjDumpFile As Object)
 
-        Dim intLowByte As Object, intTmp As Object, intCompressedSize As Object
-        Dim intControlByte As Object = 0
-        Dim intBranch As Object, intBuf As Object, intFlag As Object, intLength As Object, intOffset As Object, intUnCompressedSize As Object
+        Dim intLowByte As Object, intHighByte As Object, intCompressedSize As Object
+        Dim intCompressedPosition As Object = 0
+        Dim intBranch As Object, intControlByte As Object, intLength As Object, intOffset As Object, intUnCompressedSize As Object
         Dim intUnCompressedPosition As Object = 0
 
         Dim i As Object, count As Object
@@ -26,31 +26,28 @@ Partial Module Module1
 
         pobjDumpFile.WriteLine("[DecodePRS3] Uncompressed data size: " & intUnCompressedSize & vbCrLf & "[DecodePRS3] Compressed data size: " & intCompressedSize)
 
-        intControlByte = &H10
-        intFlag = 1
+        intCompressedPosition = &H10
 
         While intUnCompressedPosition < intUnCompressedSize
 
-            intBuf = parrCompressedBytes(intControlByte)
-            intFlag += 1
-            intControlByte += 1
+            intControlByte = parrCompressedBytes(intCompressedPosition)
+            intCompressedPosition += 1
 
             For count = 0 To 7
 
-                intBranch = (intBuf \ 2 ^ count) And 1
+                intBranch = (intControlByte \ 2 ^ count) And 1
 
                 If intUnCompressedPosition < intUnCompressedSize Then
                     If intBranch = 1 Then
                         '* uncompressed data
-                        parrUnCompressedBytes(intUnCompressedPosition) = parrCompressedBytes(intControlByte)
-                        intFlag += 1
-                        intControlByte += 1
+                        parrUnCompressedBytes(intUnCompressedPosition) = parrCompressedBytes(intCompressedPosition)
+                        intCompressedPosition += 1
                         intUnCompressedPosition += 1
                     Else
                         '* count and offset
-                        intLowByte = parrCompressedBytes(intControlByte)
-                        intTmp = parrCompressedBytes(intControlByte + 1)
-                        intOffset = ((intTmp \ 16) And &HF) * 256 + intLowByte
+                        intLowByte = parrCompressedBytes(intCompressedPosition)
+                        intHighByte = parrCompressedBytes(intCompressedPosition + 1)
+                        intOffset = ((intHighByte \ 16) And &HF) * 256 + intLowByte
                         If intOffset >= 4060 Then
                             intOffset -= 4096
                         End If
@@ -58,10 +55,9 @@ Partial Module Module1
                         While intUnCompressedPosition - intOffset > 4095
                             intOffset += 4096
                         End While
-                        intLength = (intTmp And &HF) + 3
+                        intLength = (intHighByte And &HF) + 3
 
-                        intFlag += 1
-                        intControlByte += 2
+                        intCompressedPosition += 2
                         For i = 1 To intLength
                             If intUnCompressedPosition >= intUnCompressedSize Then Exit For
                             If intOffset + i - 1 < 0 OrElse intOffset + i - 1 >= intUnCompressedSize Then
