@@ -2,9 +2,9 @@ Partial Module Module1
     Partial Public Class Image
 
         Public Sub ExportToBMP(ByVal pstrFileName, ByVal pobjPalette)
-            Dim intSglIdx, intLngIdx, intPadding
-            Dim objData, objBuilder, objTemp, objPixel
-            Dim intLineLen, intTemp, intRow, intTemp2, intPadIdx
+            Dim intNibbleCount, intByteValue, intPadding
+            Dim objData, objBuilder, intDataOffset, objPixel
+            Dim intPixelDataSize, intNumberOfColors, intRow, intColumn, intPadIdx
             ' Bits of padding that bring each row to a multiple of 32 bits. Width 10 at 8 bpp is
             ' 80 bits, 80 Mod 32 = 16, so 16 bits (2 bytes) are added. A zero width gets a full
             ' 32.
@@ -17,23 +17,23 @@ Partial Module Module1
             End If
             ' 24-bit images carry no palette, so pobjPalette is never touched for them.
             If intBitDepth <> 24 Then
-                intTemp = pobjPalette.NumberOfColors
+                intNumberOfColors = pobjPalette.NumberOfColors
             Else
-                intTemp = 0
+                intNumberOfColors = 0
             End If
             ' Offset of the pixel data: a 14-byte file header, a 40-byte info header, then 4 bytes
             ' per palette entry. 16 colours give 118.
-            objTemp = 54 + 4 * intTemp
+            intDataOffset = 54 + 4 * intNumberOfColors
             ' Pixel bytes for the whole image. The padding makes each row's bit count divisible by
             ' 8. Width 10, height 3, 8 bpp: (80 + 16) * 3 / 8 = 36.
-            intLineLen = (intWidth * intBitDepth + intPadding) * intHeight / 8
+            intPixelDataSize = (intWidth * intBitDepth + intPadding) * intHeight / 8
 
             '== Write and export BMP
             objData = "BM"
-            objData = objData & IntToString(objTemp + intLineLen)
+            objData = objData & IntToString(intDataOffset + intPixelDataSize)
             objData = objData & Chr(0) & Chr(0)
             objData = objData & Chr(0) & Chr(0)
-            objData = objData & IntToString(objTemp)
+            objData = objData & IntToString(intDataOffset)
 
             objData = objData & Chr(40) & Chr(0) & Chr(0) & Chr(0)
 
@@ -45,7 +45,7 @@ Partial Module Module1
             objData = objData & ChrW(intBitDepth) & Chr(0)
             ' Compression 0 means the pixel data is uncompressed.
             objData = objData & Chr(0) & Chr(0) & Chr(0) & Chr(0)
-            objData = objData & IntToString(intLineLen)
+            objData = objData & IntToString(intPixelDataSize)
 
             ' &H0B13 = 2835 pixels per metre, horizontal then vertical.
             objData = objData & Chr(19) & Chr(11) & Chr(0) & Chr(0)
@@ -53,8 +53,8 @@ Partial Module Module1
 
             ' Colours used and colours important both equal the palette size, which is 0 for 24
             ' bpp.
-            objData = objData & IntToString(intTemp)
-            objData = objData & IntToString(intTemp)
+            objData = objData & IntToString(intNumberOfColors)
+            objData = objData & IntToString(intNumberOfColors)
             If intBitDepth <> 24 Then
                 objData = objData & pobjPalette.GetBMPData
             End If
@@ -66,36 +66,36 @@ Partial Module Module1
                 Case 4
                     ' From here the padding counts nibbles, not bits.
                     intPadding = intPadding \ 4
-                    intSglIdx = 0
-                    intLngIdx = 0
+                    intNibbleCount = 0
+                    intByteValue = 0
                     ' A positive height means the rows are stored bottom-up, so the last row is
                     ' written first.
                     For intRow = intHeight - 1 To 0 Step -1
-                        For intTemp2 = 0 To intWidth - 1
+                        For intColumn = 0 To intWidth - 1
                             ' Two pixels go in each byte, the earlier one in the high nibble, so
                             ' values must lie in 0–15. With an odd width, the last pixel pairs
                             ' with the first padding nibble.
-                            intLngIdx = intLngIdx * 16 + arrData(intRow * intWidth + intTemp2)
-                            intSglIdx = intSglIdx + 1
-                            If intSglIdx = 2 Then
-                                objBuilder.Append(ChrW(intLngIdx))
-                                intLngIdx = 0
-                                intSglIdx = 0
+                            intByteValue = intByteValue * 16 + arrData(intRow * intWidth + intColumn)
+                            intNibbleCount = intNibbleCount + 1
+                            If intNibbleCount = 2 Then
+                                objBuilder.Append(ChrW(intByteValue))
+                                intByteValue = 0
+                                intNibbleCount = 0
                             End If
                         Next
                         If intPadding <> 0 Then
                             For intPadIdx = 0 To intPadding - 1
-                                intLngIdx = intLngIdx * 16 + 0
-                                intSglIdx = intSglIdx + 1
-                                If intSglIdx = 2 Then
-                                    objBuilder.Append(ChrW(intLngIdx))
-                                    intLngIdx = 0
-                                    intSglIdx = 0
+                                intByteValue = intByteValue * 16 + 0
+                                intNibbleCount = intNibbleCount + 1
+                                If intNibbleCount = 2 Then
+                                    objBuilder.Append(ChrW(intByteValue))
+                                    intByteValue = 0
+                                    intNibbleCount = 0
                                 End If
                             Next
-                            If intSglIdx = 1 Then
-                                objBuilder.Append(ChrW(intLngIdx * 16))
-                                intSglIdx = 0
+                            If intNibbleCount = 1 Then
+                                objBuilder.Append(ChrW(intByteValue * 16))
+                                intNibbleCount = 0
                             End If
                         End If
                     Next
@@ -104,8 +104,8 @@ Partial Module Module1
                     ' From here the padding counts bytes, not bits.
                     intPadding = intPadding \ 8
                     For intRow = intHeight - 1 To 0 Step -1
-                        For intTemp2 = 0 To intWidth - 1
-                            objBuilder.Append(ChrW(arrData(intRow * intWidth + intTemp2)))
+                        For intColumn = 0 To intWidth - 1
+                            objBuilder.Append(ChrW(arrData(intRow * intWidth + intColumn)))
                         Next
                         If intPadding <> 0 Then
                             For intPadIdx = 0 To intPadding - 1
@@ -117,8 +117,8 @@ Partial Module Module1
                 Case 24
                     intPadding = intPadding \ 8
                     For intRow = intHeight - 1 To 0 Step -1
-                        For intTemp2 = 0 To intWidth - 1
-                            objPixel = arrData(intRow * intWidth + intTemp2)
+                        For intColumn = 0 To intWidth - 1
+                            objPixel = arrData(intRow * intWidth + intColumn)
                             ' The file stores each pixel as blue, green, red, so bits 16–23 of the
                             ' value must hold blue and the low byte red.
                             objBuilder.Append(ChrW(objPixel \ 65536 And 255))
@@ -147,14 +147,14 @@ Partial Module Module1
         ''' Four bytes, least significant first, one character per byte. 310 gives 54, 1, 0, 0.
         ''' </summary>
         Private Function IntToString(ByVal pintValue)
-            Dim intSglIdx, intLngIdx, intShtIdx, intTemp
+            Dim intByte0, intByte1, intByte2, intByte3
             Dim strValue
-            intSglIdx = pintValue And 255
-            intLngIdx = (pintValue \ 256) And 255
-            intShtIdx = (pintValue \ 65536) And 255
-            intTemp = (pintValue \ 16777216) And 255
-            strValue = ChrW(intSglIdx) & ChrW(intLngIdx) _
-                     & ChrW(intShtIdx) & ChrW(intTemp)
+            intByte0 = pintValue And 255
+            intByte1 = (pintValue \ 256) And 255
+            intByte2 = (pintValue \ 65536) And 255
+            intByte3 = (pintValue \ 16777216) And 255
+            strValue = ChrW(intByte0) & ChrW(intByte1) _
+                     & ChrW(intByte2) & ChrW(intByte3)
             IntToString = strValue
         End Function
 
@@ -164,13 +164,13 @@ Partial Module Module1
         ''' </summary>
         Public Function TextDump()
             Dim strData
-            Dim intLngIdx, intSglIdx
+            Dim intRow, intColumn
 
             strData = ""
-            For intLngIdx = 0 To Height - 1
-                For intSglIdx = 0 To Width - 1
-                    strData = strData & arrData(intLngIdx * intWidth + intSglIdx)
-                    If intSglIdx <> Width - 1 Then
+            For intRow = 0 To Height - 1
+                For intColumn = 0 To Width - 1
+                    strData = strData & arrData(intRow * intWidth + intColumn)
+                    If intColumn <> Width - 1 Then
                         strData = strData & vbTab
                     End If
                 Next
