@@ -28,7 +28,7 @@ Partial Module Module1
         Dim objImageOnFloorImages()
 
         Dim strTempDump
-        Dim strAttribute
+        Dim strCategory
         Dim iPartOne
         Dim iPartTwo
 
@@ -117,7 +117,7 @@ Partial Module Module1
                               "Byte38" & vbTab & _
                               "Byte39")
 
-        strAttribute = ""
+        strCategory = ""
 
         For iC = 0 To 242
             strTempDump = ""
@@ -126,20 +126,20 @@ Partial Module Module1
 
             Select Case objItemDeclaration(iC, 1)
                 Case 0
-                    strAttribute = "0 Weapon"
+                    strCategory = "0 Weapon"
                 Case 1
-                    strAttribute = "1 Clothe"
+                    strCategory = "1 Clothe"
                 Case 2
-                    strAttribute = "2 Food"
+                    strCategory = "2 Food"
                 Case 3
-                    strAttribute = "3 Potions"
+                    strCategory = "3 Potions"
                 Case 4
-                    strAttribute = "4 Scrolls"
+                    strCategory = "4 Scrolls"
                 Case 7
-                    strAttribute = "7 Misc"
+                    strCategory = "7 Misc"
             End Select
 
-            strTempDump = strTempDump & strAttribute & vbTab
+            strTempDump = strTempDump & strCategory & vbTab
 
             For iJ = 2 To 7
                 strTempDump = strTempDump & objItemDeclaration(iC, iJ) & vbTab

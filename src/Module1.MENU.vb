@@ -5,7 +5,7 @@ Partial Module Module1
         Dim lngItem
         Dim lngRow, lngColumn, lngIndex
         Dim lngImageListCount
-        Dim lngImageCount
+        Dim lngSumOfDataSizes
         Dim lngItem1Size
 
         Console.WriteLine(pstrFileName)
@@ -47,19 +47,19 @@ Partial Module Module1
         'Read 0|1 - operates differently
         ReadDWordOfData()
         ReDim lngDataSizes(lngImageListCount - 1)
-        lngImageCount = 0
+        lngSumOfDataSizes = 0
 
         For lngItem = 0 To UBound(lngDataSizes) - 1
             ' An entry's size is the next entry's offset minus its own, e.g. offsets 100 and 350
             ' give 250.
             lngDataSizes(lngItem) = lngDataOffsets(lngItem + 1) - lngDataOffsets(lngItem)
-            lngImageCount += lngDataSizes(lngItem)
+            lngSumOfDataSizes += lngDataSizes(lngItem)
             objDumpFile.WriteLine(lngDataSizes(lngItem))
         Next
 
         ' The last entry has no following offset, so its size comes from the Item1 size minus the
         ' sizes already summed and the fixed amount.
-        lngDataSizes(UBound(lngDataSizes)) = (lngItem1Size - lngImageCount) - 668
+        lngDataSizes(UBound(lngDataSizes)) = (lngItem1Size - lngSumOfDataSizes) - 668
         objDumpFile.WriteLine(lngDataSizes(UBound(lngDataSizes)))
 
         'Loop through the data, creating each image
@@ -102,27 +102,27 @@ Partial Module Module1
                 lngDefinedDataSize = ReadDWordOfData()
 
                 'This is actually image starting point but difference in data seemed to be a multiplier... at least sometimes.
-                Dim lngImageBounds(lngDataSizes(lngItem) - 9)
+                Dim lngCompressedData(lngDataSizes(lngItem) - 9)
 
 
                 Dim strDataOutput
                 strDataOutput = ""
                 ' This reads the entry size minus 8 bytes, because width, height and the defined
                 ' size (2+2+4 bytes) were already read.
-                For lngIndex = 0 To UBound(lngImageBounds)
-                    lngImageBounds(lngIndex) = ReadByteOfData()
-                    strDataOutput = strDataOutput & ChrW(lngImageBounds(lngIndex))
+                For lngIndex = 0 To UBound(lngCompressedData)
+                    lngCompressedData(lngIndex) = ReadByteOfData()
+                    strDataOutput = strDataOutput & ChrW(lngCompressedData(lngIndex))
                 Next
 
                 ' This indexes bytes 0 to 23, so every entry after the first needs a size of at
                 ' least 32. Bytes 4 to 15 form three big-endian values, e.g. 0,0,1,2 gives 258.
-                objDumpFile.WriteLine("Image #" & lngItem & vbTab & lngDataSizes(lngItem) & vbTab & lngWidth & vbTab & lngHeight & vbTab & lngDefinedDataSize & vbTab & lngImageBounds(0) & " " & lngImageBounds(1) & " " & lngImageBounds(2) & " " & lngImageBounds(3) & vbTab & lngImageBounds(4) * 16777216.0 + lngImageBounds(5) * 65536.0 + lngImageBounds(6) * 256.0 + lngImageBounds(7) & vbTab & lngImageBounds(8) * 16777216.0 + lngImageBounds(9) * 65536.0 + lngImageBounds(10) * 256.0 + lngImageBounds(11) & vbTab & lngImageBounds(12) * 16777216.0 + lngImageBounds(13) * 65536.0 + lngImageBounds(14) * 256.0 + lngImageBounds(15) & vbTab & IntToBin(lngImageBounds(16), 8) & vbTab & IntToBin(lngImageBounds(17), 8) & vbTab & lngImageBounds(18) & vbTab & lngImageBounds(19) & vbTab & lngImageBounds(20) & vbTab & lngImageBounds(21) & vbTab & lngImageBounds(22) & vbTab & lngImageBounds(23))
+                objDumpFile.WriteLine("Image #" & lngItem & vbTab & lngDataSizes(lngItem) & vbTab & lngWidth & vbTab & lngHeight & vbTab & lngDefinedDataSize & vbTab & lngCompressedData(0) & " " & lngCompressedData(1) & " " & lngCompressedData(2) & " " & lngCompressedData(3) & vbTab & lngCompressedData(4) * 16777216.0 + lngCompressedData(5) * 65536.0 + lngCompressedData(6) * 256.0 + lngCompressedData(7) & vbTab & lngCompressedData(8) * 16777216.0 + lngCompressedData(9) * 65536.0 + lngCompressedData(10) * 256.0 + lngCompressedData(11) & vbTab & lngCompressedData(12) * 16777216.0 + lngCompressedData(13) * 65536.0 + lngCompressedData(14) * 256.0 + lngCompressedData(15) & vbTab & IntToBin(lngCompressedData(16), 8) & vbTab & IntToBin(lngCompressedData(17), 8) & vbTab & lngCompressedData(18) & vbTab & lngCompressedData(19) & vbTab & lngCompressedData(20) & vbTab & lngCompressedData(21) & vbTab & lngCompressedData(22) & vbTab & lngCompressedData(23))
 
 
                 'convert striped data using PRS3
                 Dim arrMapData()
                 ReDim arrMapData(0)
-                DecodePRS3(lngImageBounds, arrMapData, objDumpFile)
+                DecodePRS3(lngCompressedData, arrMapData, objDumpFile)
 
 
                 objImage = New Image

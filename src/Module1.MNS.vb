@@ -11,7 +11,7 @@ Partial Module Module1
 		Dim intTEXTOffset As Object
 		Dim intTEXTRecordCount As Object
 		Dim i, J, k As Object
-		Dim intTEXTId As Object
+		Dim intPixelWord As Object
 		Dim colTEXTFields As Object
 		Dim intTheColor As Object
 		Dim objImage As Object
@@ -78,10 +78,10 @@ Partial Module Module1
 			' must be right for every later image.
 			For k = 0 To colTEXTFields(J, 4) - 1
 				For i = 0 To colTEXTFields(J, 3) - 1
-					intTEXTId = ReadWordOfData()
+					intPixelWord = ReadWordOfData()
 					' Splits 15 bits into three 5-bit channels scaled to 0-255, low bits into the
 					' low byte; bit 15 is ignored. E.g. 16 gives 16*255\31 = 131.
-					intTheColor = (((intTEXTId And 31) * 255) \ 31) + ((((intTEXTId \ 32) And 31) * 255) \ 31) * 256 + ((((intTEXTId \ 1024) And 31) * 255) \ 31) * 65536
+					intTheColor = (((intPixelWord And 31) * 255) \ 31) + ((((intPixelWord \ 32) And 31) * 255) \ 31) * 256 + ((((intPixelWord \ 1024) And 31) * 255) \ 31) * 65536
 					objImage.SetPixel(i, k, intTheColor)
 				Next i
 			Next k

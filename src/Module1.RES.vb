@@ -96,33 +96,33 @@ Partial Module Module1
             Select Case strBlockID(i)
 
                 Case "MAPD"
-                    Dim f128X128 As Object
+                    Dim fTitleCG As Object
                     Dim intX, intY
-                    Dim f128X128ListOfTiles()
+                    Dim arrTitleCGTiles()
                     Dim arrTitleScreenTilemaps(4, 3585) As Object
 
                     'This is the TITLE.CG file
                     'The image is stored as 8x8 tiles
-                    f128X128 = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName & "\..\TITLE.CG", Scripting.IOMode.ForReading, False)
+                    fTitleCG = objFileSystemObject.OpenTextFile(pstrFolder & "\" & pstrFileName & "\..\TITLE.CG", Scripting.IOMode.ForReading, False)
                     'Load all the tiles, and put it in a form of 1x [numberoftiles]
-                    ReDim f128X128ListOfTiles(5248)
+                    ReDim arrTitleCGTiles(5248)
                     ' Reads 5249 tiles of 8x8 at 4 bits per pixel, 32 bytes each, from TITLE.CG in
                     ' the same folder.
-                    For j = 0 To UBound(f128X128ListOfTiles)
-                        f128X128ListOfTiles(j) = New Image
-                        f128X128ListOfTiles(j).SetProperties(8, 8, 4)
+                    For j = 0 To UBound(arrTitleCGTiles)
+                        arrTitleCGTiles(j) = New Image
+                        arrTitleCGTiles(j).SetProperties(8, 8, 4)
 
                         For intY = 0 To 7 'The relative tile Y
                             For intX = 0 To 3 'The relative tile X
-                                pixel8X8 = AscW(f128X128.Read(1))
+                                pixel8X8 = AscW(fTitleCG.Read(1))
                                 ' The high nibble is the left pixel. For example, byte &H3A gives
                                 ' pixels 3 then 10.
-                                f128X128ListOfTiles(j).SetPixel(2 * intX, intY, (pixel8X8 And 240) \ 16)
-                                f128X128ListOfTiles(j).SetPixel(2 * intX + 1, intY, pixel8X8 And 15)
+                                arrTitleCGTiles(j).SetPixel(2 * intX, intY, (pixel8X8 And 240) \ 16)
+                                arrTitleCGTiles(j).SetPixel(2 * intX + 1, intY, pixel8X8 And 15)
                             Next
                         Next
                     Next
-                    f128X128.Close()
+                    fTitleCG.Close()
 
 
                     ' 56 bytes of MAPD come before the tilemaps and are skipped.
@@ -160,7 +160,7 @@ Partial Module Module1
                                 intTemp = (arrTitleScreenTilemaps(j, ((jj * 64) + ii) * 2 + 3) And 32767) - 4608
                                 ' The same image is reused for all five maps, and every cell is
                                 ' redrawn each time.
-                                objOneImage.PutImage((8 * ii), 8 * jj, f128X128ListOfTiles(intTemp), False, False)
+                                objOneImage.PutImage((8 * ii), 8 * jj, arrTitleCGTiles(intTemp), False, False)
                             Next
                         Next
                         If objFileSystemObject.FolderExists(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded") = False Then objFileSystemObject.CreateFolder(pstrOutputFolder & pstrFileName & "-TITLE.CG - Decoded")
@@ -190,7 +190,7 @@ Partial Module Module1
                 Case "FONT"
                     Dim intRowOffset
                     Dim intWidth, intMakeUp
-                    Dim intNumberOfCharacters, intMaxNumberOfCharactersPerRow
+                    Dim intNumberOfCharacters, intBytesPerRow
                     Dim intNewWidth, intNewHeight
 
                     'Header
@@ -208,9 +208,9 @@ Partial Module Module1
                     ' At 2 bits per pixel a row takes ceil(width / 4) bytes. A width of 10 takes 3
                     ' bytes.
                     If intNewWidth Mod 4 <> 0 Then
-                        intMaxNumberOfCharactersPerRow = ((intNewWidth \ 4) + 1)
+                        intBytesPerRow = ((intNewWidth \ 4) + 1)
                     Else
-                        intMaxNumberOfCharactersPerRow = (intNewWidth \ 4)
+                        intBytesPerRow = (intNewWidth \ 4)
                     End If
 
                     objOneImage = New Image
@@ -218,14 +218,14 @@ Partial Module Module1
 
                     For j = 0 To (objOneImage.Height - 1)
                         pixel8X8 = 0
-                        For k = 0 To intMaxNumberOfCharactersPerRow - 1
+                        For k = 0 To intBytesPerRow - 1
                             pixel8X8 = (pixel8X8 * 256) + ReadByteOfData()
                         Next
                         For k = 0 To intNewWidth - 1
                             ' Each row is read big-endian into one number, and pixel k is the
                             ' 2-bit field starting 2k bits below the top. With 3 bytes, pixel 0 is
                             ' bits 22-23. The value is inverted with 3 - v.
-                            objOneImage.SetPixel(k, j, 3 - ((pixel8X8 \ 2 ^ (((8 * intMaxNumberOfCharactersPerRow) - 2) - (2 * k))) And 3))
+                            objOneImage.SetPixel(k, j, 3 - ((pixel8X8 \ 2 ^ (((8 * intBytesPerRow) - 2) - (2 * k))) And 3))
                         Next
                     Next
 

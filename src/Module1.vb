@@ -100,7 +100,7 @@ Partial Module Module1
         Dim blnPixelNotTransparent, blnFinished
         Dim Structure1Array1(), Structure3Array1(), StructureOffsets(), Structure2Line0()
         Dim Structure2Array(,)
-        Dim Structure3Array2, Structure3aArray1, Structureb1, Structurec1
+        Dim TextureRawDataArray, Structure3aArray1, Structureb1, Structurec1
         Dim intOffsetStructure1A, intOffsetStructure1B, intOffsetStructure2, intOffsetStructure1E, intOffsetStructure1F, intOffsetStructure3
         Dim intOffsetStructure1G, intOffsetTextureRawData, intOffsetTextureRawData2, intTextureRawDataSize
         Dim intOffsetBMPImage, fImage, fPalette
@@ -115,7 +115,7 @@ Partial Module Module1
         Dim intOffsetStructure3a, intOffsetStructure3b, intOffsetStructure3c
         Dim intStructure3HeaderValue1, intStructure3HeaderValue2, intStructure3HeaderValue3, intStructure3HeaderValue4, intStructure3HeaderValue5
         Dim strTemp1, strTemp2, lngTemp2
-        Dim dict As New Scripting.Dictionary
+        Dim objTexturePalettes As New Scripting.Dictionary
         Dim strOutput, strVertexData, objX3DFile
         Dim bytR, bytG, bytB
         Dim dblX1, dblY1, dblZ1, dblX2, dblY2, dblZ2, dblX3, dblY3, dblZ3
@@ -523,7 +523,7 @@ Partial Module Module1
         For j = 0 To 7
             Structure2Array(0, j) = Structure2Line0(j)
         Next
-        If Structure2Array(0, 7) <> 0 Then dict.Add(Structure2Array(0, 2), Structure2Array(0, 7))
+        If Structure2Array(0, 7) <> 0 Then objTexturePalettes.Add(Structure2Array(0, 2), Structure2Array(0, 7))
 
         'Read in: RowNumbers being 1...intNumberOfTotalStructure2Entries
         For i = 1 To intNumberOfTotalStructure2Entries
@@ -545,14 +545,14 @@ Partial Module Module1
             If Structure2Array(i, 7) <> 0 Then
                 ' Dictionary.Add replaces an existing key's value, so of two descriptors with the
                 ' same field 2 and a nonzero field 7 the later one's field 7 is kept.
-                dict.Add(Structure2Array(i, 2), Structure2Array(i, 7))
+                objTexturePalettes.Add(Structure2Array(i, 2), Structure2Array(i, 7))
             End If
 
             objStructure2.Append(vbCrLf)
             objDumpFile.WriteLine(strTemp1)
         Next
 
-        objDumpFile.WriteLine("Number of color palettes for textures: " & dict.Count)
+        objDumpFile.WriteLine("Number of color palettes for textures: " & objTexturePalettes.Count)
 
         'Now it's time to read in the raw image data...
 
@@ -565,11 +565,11 @@ Partial Module Module1
         ' counted from the start of Structure2. With 48 descriptors and intOffsetStructure3 =
         ' 32768 that is 32768 - 960 = 31808 bytes. Offsets in fields 6 and 7 become indexes into
         ' this array by subtracting the same table size.
-        ReDim Structure3Array2(intTextureRawDataSize - 1)
+        ReDim TextureRawDataArray(intTextureRawDataSize - 1)
 
         'Load in the raw Texture data
-        For i = 0 To UBound(Structure3Array2) Step 1
-            Structure3Array2(i) = ReadByteOfData
+        For i = 0 To UBound(TextureRawDataArray) Step 1
+            TextureRawDataArray(i) = ReadByteOfData
         Next i
 
         fPalette = New Palette
@@ -587,8 +587,8 @@ Partial Module Module1
                 For j = 0 To 15
                     ' The key must come from a descriptor with a nonzero field 7 read above. The
                     ' stored position is counted from the start of Structure2, like field 6.
-                    intPositionOfStartOfPaletteTable = dict(Structure2Array(i, 2))
-                    strTemp2 = 256 * Structure3Array2(intPositionOfStartOfPaletteTable - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * j)) + Structure3Array2(intPositionOfStartOfPaletteTable - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * j) + 1)
+                    intPositionOfStartOfPaletteTable = objTexturePalettes(Structure2Array(i, 2))
+                    strTemp2 = 256 * TextureRawDataArray(intPositionOfStartOfPaletteTable - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * j)) + TextureRawDataArray(intPositionOfStartOfPaletteTable - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * j) + 1)
                     ' Palette entries are big-endian 16-bit words split into three 5-bit values
                     ' (bits 0-4, 5-9, 10-14) passed as 0-31, so 0x7C00 gives 0, 0, 31.
                     fPalette.SetColor(j, strTemp2 And &H1F, (strTemp2 \ &H20) And &H1F, (strTemp2 \ &H400) And &H1F, 0)
@@ -599,7 +599,7 @@ Partial Module Module1
                     ' Each row is width/2 bytes with no padding, two pixels per byte, so a 64-wide
                     ' texture uses 32 bytes per row.
                     For k = 0 To (Structure2Array(i, 3) / 2) - 1
-                        strTemp1 = Structure3Array2(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + ((j * (Structure2Array(i, 3) / 2)) + k))
+                        strTemp1 = TextureRawDataArray(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + ((j * (Structure2Array(i, 3) / 2)) + k))
                         ' The high nibble is the left pixel of the pair.
                         fImage.SetPixel((2 * k), j, (strTemp1 \ 16) And &HF)
                         fImage.SetPixel((2 * k) + 1, j, strTemp1 And &HF)
@@ -612,7 +612,7 @@ Partial Module Module1
 
                 For j = 0 To Structure2Array(i, 4) - 1
                     For k = 0 To (Structure2Array(i, 3)) - 1
-                        strTemp2 = Structure3Array2(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * ((j * Structure2Array(i, 3)) + k))) * 256 + Structure3Array2(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * ((j * Structure2Array(i, 3)) + k)) + 1)
+                        strTemp2 = TextureRawDataArray(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * ((j * Structure2Array(i, 3)) + k))) * 256 + TextureRawDataArray(Structure2Array(i, 6) - (20 * (intNumberOfTotalStructure2Entries + 1)) + (2 * ((j * Structure2Array(i, 3)) + k)) + 1)
                         ' Direct-colour texels are big-endian 16-bit words with 5-bit channels in
                         ' bits 0-4, 5-9 and 10-14. Each channel is stretched to 0-255 by *255\31
                         ' (16 becomes 131) and packed into the low, middle and high byte of the
