@@ -22,12 +22,9 @@ Friend Class FileSystemObject
                 If newfile AndAlso Not FileExists(filename) Then System.IO.File.Create(filename).Close()
                 Return New TextStream(System.IO.File.OpenRead(filename))
             Case ForWriting
-                If newfile Then
-                    Return New TextStream(System.IO.File.Create(filename))
-                Else
-                    ' Create empties an existing file, so no bytes of its old content stay.
-                    Return New TextStream(System.IO.File.Open(filename, System.IO.FileMode.Create, System.IO.FileAccess.Write))
-                End If
+                ' With or without newfile, Create makes the file or empties an existing one, so no
+                ' bytes of its old content stay.
+                Return New TextStream(System.IO.File.Create(filename))
             ' ForAppending and any other mode are rejected.
             Case Else
                 Throw New System.NotSupportedException()
